@@ -62,7 +62,7 @@ Public Class frmPurchaseHistory
         pnlHead.Controls.Add(lblTitle)
 
         ' Search
-        txtSearch = New TextBox With {.Location = New Point(280, 18), .Width = 180, .Font = New Font("Segoe UI", 14), .PlaceholderText = "🔍 Search..."}
+        txtSearch = New TextBox With {.Location = New Point(280, 18), .Width = 180, .Font = New Font("Segoe UI", 14)}
         ' LoadData's optional parameters let it match the EventHandler signature, so the grid
         ' re-queries the database on every keystroke.
         AddHandler txtSearch.TextChanged, AddressOf LoadData

@@ -1,0 +1,137 @@
+Imports System.Reflection
+Imports MySql.Data.MySqlClient
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Test helpers: a fresh test database per test, reflection into the forms' private parts, and
+''' an answerer for the modal dialogs (message boxes, input boxes, the program's own dialogs).
+''' </summary>
+Public Module TestKit
+
+    Public ReadOnly TestConn As String = "Server=127.0.0.1;Port=3306;Database=belbetor_test;Uid=belbetor;Pwd=belbetor;SslMode=None;AllowUserVariables=True"
+
+    ''' <summary>Recreates every table from db/schema.sql and points the program at it.</summary>
+    Public Sub ResetDb()
+        Global.BelbeTor.My.MySettings.Default.ConnectionString = TestConn
+        If dbConn IsNot Nothing Then DisconnectDB()
+        dbConn = New MySqlConnection(TestConn)
+        Dim schema = IO.File.ReadAllText(IO.Path.Combine(RepoRoot(), "db", "schema.sql"))
+        Using c As New MySqlConnection(TestConn.Replace("Database=belbetor_test;", ""))
+            c.Open()
+            Dim cmd As New MySqlCommand("DROP DATABASE IF EXISTS belbetor_test; CREATE DATABASE belbetor_test CHARACTER SET utf8mb4; USE belbetor_test; " & schema, c)
+            cmd.ExecuteNonQuery()
+        End Using
+        CurrentUserID = 0 : CanDeleteTransactions = False : CanEditPurchases = False
+    End Sub
+
+    Public Function RepoRoot() As String
+        Dim d As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not IO.File.Exists(IO.Path.Combine(d.FullName, "db", "schema.sql"))
+            d = d.Parent
+        End While
+        Return d.FullName
+    End Function
+
+    ''' <summary>Runs SQL on its own connection; returns the last inserted id.</summary>
+    Public Function Exec(sql As String) As Long
+        Using c As New MySqlConnection(TestConn)
+            c.Open()
+            Dim cmd As New MySqlCommand(sql, c)
+            cmd.ExecuteNonQuery()
+            Return cmd.LastInsertedId
+        End Using
+    End Function
+
+    Public Function Scalar(sql As String) As Object
+        Using c As New MySqlConnection(TestConn)
+            c.Open()
+            Return New MySqlCommand(sql, c).ExecuteScalar()
+        End Using
+    End Function
+
+    Public Function Dec(sql As String) As Decimal
+        Return Convert.ToDecimal(Scalar(sql))
+    End Function
+
+    Public Function GetField(Of T)(obj As Object, name As String) As T
+        Return CType(obj.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(obj), T)
+    End Function
+
+    Public Function CallPrivate(obj As Object, name As String, ParamArray args() As Object) As Object
+        Dim m = obj.GetType().GetMethods(BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).First(Function(x) x.Name = name AndAlso x.GetParameters().Length = args.Length)
+        Return m.Invoke(obj, args)
+    End Function
+
+    ''' <summary>All controls of a type under a parent, depth first.</summary>
+    Public Function FindAll(Of T As Control)(parent As Control) As List(Of T)
+        Dim found As New List(Of T)
+        For Each c As Control In parent.Controls
+            If TypeOf c Is T Then found.Add(CType(c, T))
+            found.AddRange(FindAll(Of T)(c))
+        Next
+        Return found
+    End Function
+
+    Public Function FindButton(parent As Control, textPart As String) As Button
+        Return FindAll(Of Button)(parent).First(Function(b) b.Text.Contains(textPart))
+    End Function
+
+    ''' <summary>Presses Enter in a text box as a scanner would.</summary>
+    Public Sub PressEnter(form As Form, handlerName As String, box As TextBox)
+        CallPrivate(form, handlerName, box, New KeyEventArgs(Keys.Enter))
+    End Sub
+
+    ''' <summary>
+    ''' The text a modal dialog shows: a message box's message, else its labels and title.
+    ''' </summary>
+    Public Function DialogText(f As Form) As String
+        Dim fld = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+        If fld IsNot Nothing Then Return CStr(fld.GetValue(f))
+        Return f.Text & " " & String.Join(" ", FindAll(Of Label)(f).Select(Function(l) l.Text))
+    End Function
+
+    ''' <summary>Answers a dialog with a result, typing text into its text box first.</summary>
+    Public Function Reply(result As DialogResult, Optional text As String = Nothing) As Action(Of Form)
+        Return Sub(f)
+                   If text IsNot Nothing Then FindAll(Of TextBox)(f).First().Text = text
+                   Dim btn = FindAll(Of Button)(f).FirstOrDefault(Function(b) b.DialogResult = result)
+                   If btn IsNot Nothing Then btn.PerformClick() Else f.DialogResult = result
+               End Sub
+    End Function
+End Module
+
+''' <summary>
+''' Answers the modal dialogs that open while it lives, in order, with the given actions; a
+''' dialog beyond them gets OK. Seen keeps the text of each dialog it answered.
+''' </summary>
+Public Class Dialogs
+    Implements IDisposable
+
+    Public ReadOnly Seen As New List(Of String)
+    Private ReadOnly answers As Queue(Of Action(Of Form))
+    Private ReadOnly handled As New HashSet(Of Form)
+    Private WithEvents tmr As New Timer With {.Interval = 100}
+
+    Public Sub New(ParamArray acts() As Action(Of Form))
+        answers = New Queue(Of Action(Of Form))(acts)
+        tmr.Start()
+    End Sub
+
+    Private Sub tmr_Tick(sender As Object, e As EventArgs) Handles tmr.Tick
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+            If f.Modal AndAlso f.Visible AndAlso Not handled.Contains(f) Then
+                handled.Add(f)
+                Seen.Add(DialogText(f))
+                Dim act = If(answers.Count > 0, answers.Dequeue(), Reply(DialogResult.OK))
+                act(f)
+                Return
+            End If
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        tmr.Stop()
+        tmr.Dispose()
+    End Sub
+End Class

@@ -54,6 +54,34 @@ Public Module TestKit
         Return Convert.ToDecimal(Scalar(sql))
     End Function
 
+    Public Function AddProduct(name As String, code As String, barcode As String, stock As Decimal) As Integer
+        Return CInt(Exec($"INSERT INTO products (item_code, item_name, barcode, stock_qty) VALUES ('{code}', '{name}', '{barcode}', {stock})"))
+    End Function
+
+    ''' <summary>A sale with lines of (prod_id, qty, rate, unit); the header total is their sum.</summary>
+    Public Function AddSale(invNo As String, custId As Integer, payType As String, ParamArray lines()() As Object) As Integer
+        Dim total = lines.Sum(Function(l) CDec(l(1)) * CDec(l(2)))
+        Dim id = CInt(Exec($"INSERT INTO sales_header (invoice_no, invoice_date, cust_id, user_id, payment_type, total_amount_excl_vat, total_vat_amount, grand_total, is_return) VALUES ('{invNo}', NOW(), {custId}, 1, '{payType}', {total / 1.05D:0.00}, {total - total / 1.05D:0.00}, {total}, 0)"))
+        For Each l In lines
+            Exec($"INSERT INTO sales_details (invoice_id, prod_id, unit_name, arabic_name, qty, rate, vat_amt, total_amt, cost_price) VALUES ({id}, {l(0)}, '{l(3)}', '', {l(1)}, {l(2)}, 0, {CDec(l(1)) * CDec(l(2))}, 1)")
+        Next
+        Return id
+    End Function
+
+    ''' <summary>A purchase with lines of (prod_id, qty, line total incl. VAT).</summary>
+    Public Function AddPurchase(invNo As String, suppId As Integer, payType As String, remarks As String, ParamArray lines()() As Object) As Integer
+        Dim total = lines.Sum(Function(l) CDec(l(2)))
+        Dim id = CInt(Exec($"INSERT INTO purchase_header (supp_inv_no, txn_date, supp_id, user_id, payment_type, total_amount_excl_vat, total_vat_amount, grand_total, is_return, status, remarks) VALUES ('{invNo}', NOW(), {suppId}, 1, '{payType}', {total / 1.05D:0.00}, {total - total / 1.05D:0.00}, {total}, 0, 'Active', '{remarks}')"))
+        For Each l In lines
+            Exec($"INSERT INTO purchase_details (purchase_id, prod_id, qty, cost_price, vat_amt, total_amt) VALUES ({id}, {l(0)}, {l(1)}, {CDec(l(2)) / 1.05D / CDec(l(1)):0.0000}, {CDec(l(2)) - CDec(l(2)) / 1.05D:0.00}, {l(2)})")
+        Next
+        Return id
+    End Function
+
+    Public Function Line(ParamArray v() As Object) As Object()
+        Return v
+    End Function
+
     Public Function GetField(Of T)(obj As Object, name As String) As T
         Return CType(obj.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(obj), T)
     End Function

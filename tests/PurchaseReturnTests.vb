@@ -1,0 +1,114 @@
+Public Class PurchaseReturnTests
+
+    Private prod, supp, pid As Integer
+
+    Private Sub Seed(payType As String)
+        ResetDb()
+        prod = AddProduct("Flour", "FL", "401", 10)
+        supp = CInt(Exec("INSERT INTO suppliers (company_name, balance) VALUES ('Mill LLC', 200)"))
+        pid = AddPurchase("ML-1", supp, payType, "", Line(prod, 10, 52.5D))
+        Dim ret = AddPurchase("PR-OLD", supp, payType, "", Line(prod, -1, -5.25D))
+        Exec($"UPDATE purchase_header SET is_return=1, return_ref='{pid}' WHERE purchase_id={ret}")
+        Dim voided = AddPurchase("ML-V", supp, payType, "VOID by admin", Line(prod, 1, 5D))
+        Dim full = AddPurchase("ML-F", supp, payType, "", Line(prod, 2, 10D))
+        Dim fullRet = AddPurchase("PR-F", supp, payType, "", Line(prod, -2, -10D))
+        Exec($"UPDATE purchase_header SET is_return=1, return_ref='{full}' WHERE purchase_id={fullRet}")
+    End Sub
+
+    Private Function Find(f As frmPurchaseReturn, invNo As String) As List(Of String)
+        GetField(Of TextBox)(f, "txtInvoiceNo").Text = invNo
+        Using d As New Dialogs()
+            GetField(Of Button)(f, "btnFind").PerformClick()
+            Return d.Seen
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub J11_FindByNumberOrPicker_WithRefusals()
+        Seed("CREDIT")
+        Dim f As New frmPurchaseReturn()
+        f.Show()
+        Dim grid = GetField(Of DataGridView)(f, "gridItems")
+        Assert.Contains("already a Return Invoice", Find(f, "PR-OLD").Single())
+        Assert.Contains("voided", Find(f, "ML-V").Single())
+        Assert.Contains("Not Found", Find(f, "NOPE").Single())
+        Assert.Contains("ALL items", Find(f, "ML-F").Single())
+
+        Assert.Empty(Find(f, "ML-1"))
+        Assert.Equal(9D, Convert.ToDecimal(grid.Rows(0).Cells("colSoldQty").Value))
+        Assert.Equal("5.25", grid.Rows(0).Cells("colPrice").Value)
+        Assert.Equal("Return Total: AED 47.25", GetField(Of Label)(f, "lblReturnTotal").Text)
+
+        grid.Rows.Clear()
+        Dim pick As Action(Of Form) = Sub(h)
+                                          Dim hg = GetField(Of DataGridView)(h, "gridHistory")
+                                          Dim idx = hg.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("supp_inv_no").Value) = "ML-1").Index
+                                          CallPrivate(h, "Grid_DoubleClick", hg, New DataGridViewCellEventArgs(0, idx))
+                                      End Sub
+        GetField(Of TextBox)(f, "txtInvoiceNo").Text = ""
+        Using d As New Dialogs(pick)
+            GetField(Of Button)(f, "btnFind").PerformClick()
+        End Using
+        Assert.Equal("ML-1", GetField(Of TextBox)(f, "txtInvoiceNo").Text)
+        Assert.Equal(1, grid.Rows.Count)
+        f.Close()
+    End Sub
+
+    Private Function ProcessTwo() As Integer
+        Dim f As New frmPurchaseReturn()
+        f.Show()
+        Find(f, "ML-1")
+        Dim grid = GetField(Of DataGridView)(f, "gridItems")
+        grid.Rows(0).Cells("colReturnQty").Value = 2
+        Using d As New Dialogs(Reply(DialogResult.Yes), Reply(DialogResult.OK))
+            GetField(Of Button)(f, "btnProcess").PerformClick()
+            Assert.Contains("Return Processed Successfully", d.Seen(1))
+        End Using
+        Assert.True(f.IsDisposed)
+        Return CInt(Scalar("SELECT MAX(purchase_id) FROM purchase_header WHERE is_return=1"))
+    End Function
+
+    <Fact>
+    Public Sub J14_ProcessCreditReturn_WritesDebitNoteStockBalanceLedgerAndLog()
+        Seed("CREDIT")
+        CurrentUserID = 1
+        Dim ret = ProcessTwo()
+        Assert.Equal(-10.5D, Dec($"SELECT grand_total FROM purchase_header WHERE purchase_id={ret} AND is_return=1 AND return_ref='{pid}'"))
+        Assert.Equal(-2D, Dec($"SELECT qty FROM purchase_details WHERE purchase_id={ret}"))
+        Assert.Equal(-10.5D, Dec($"SELECT total_amt FROM purchase_details WHERE purchase_id={ret}"))
+        Assert.Equal(8D, Dec($"SELECT stock_qty FROM products WHERE prod_id={prod}"))
+        Assert.Equal(189.5D, Dec($"SELECT balance FROM suppliers WHERE supp_id={supp}"))
+        Assert.Equal(189.5D, Dec($"SELECT balance FROM supplier_ledger WHERE purchase_id={ret} AND debit=10.5 AND description='Purchase Return (CREDIT) Ref: {pid}'"))
+        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM activity_log WHERE action='PURCHASE RETURN' AND user_id=1"))
+    End Sub
+
+    <Fact>
+    Public Sub J14_ProcessCashReturn_WritesPairedLedgerRowsAndKeepsBalance()
+        Seed("CASH")
+        Dim ret = ProcessTwo()
+        Assert.Equal(200D, Dec($"SELECT balance FROM suppliers WHERE supp_id={supp}"))
+        Assert.Equal(189.5D, Dec($"SELECT balance FROM supplier_ledger WHERE purchase_id={ret} AND debit=10.5"))
+        Assert.Equal(200D, Dec($"SELECT balance FROM supplier_ledger WHERE purchase_id={ret} AND credit=10.5 AND description='CASH Refund Received'"))
+    End Sub
+
+    <Fact>
+    Public Sub J15_EditReturn_UpdateRewritesIt()
+        Seed("CREDIT")
+        Dim ret = ProcessTwo()
+        Dim f As New frmPurchaseReturn With {.EditPurchaseID = ret}
+        f.Show()
+        Dim grid = GetField(Of DataGridView)(f, "gridItems")
+        Assert.Contains("UPDATE RETURN", GetField(Of Button)(f, "btnProcess").Text)
+        Assert.Equal(2D, Convert.ToDecimal(grid.Rows(0).Cells("colReturnQty").Value))
+        grid.Rows(0).Cells("colReturnQty").Value = 3
+        Using d As New Dialogs(Reply(DialogResult.Yes), Reply(DialogResult.OK))
+            GetField(Of Button)(f, "btnProcess").PerformClick()
+        End Using
+        Assert.Equal(-15.75D, Dec($"SELECT grand_total FROM purchase_header WHERE purchase_id={ret}"))
+        Assert.Equal(-3D, Dec($"SELECT qty FROM purchase_details WHERE purchase_id={ret}"))
+        Assert.Equal(7D, Dec($"SELECT stock_qty FROM products WHERE prod_id={prod}"))
+        Assert.Equal(184.25D, Dec($"SELECT balance FROM suppliers WHERE supp_id={supp}"))
+        Assert.Equal(1L, Scalar($"SELECT COUNT(*) FROM supplier_ledger WHERE purchase_id={ret}"))
+    End Sub
+
+End Class

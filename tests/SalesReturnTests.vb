@@ -1,0 +1,88 @@
+Public Class SalesReturnTests
+
+    Private milk, bread, cust As Integer
+
+    Private Sub Seed()
+        ResetDb()
+        milk = AddProduct("Milk", "M1", "111", 10)
+        bread = AddProduct("Bread", "B1", "222", 10)
+        cust = CInt(Exec("INSERT INTO customers (name, phone, current_balance) VALUES ('Ahmed', '050 123 4567', 100)"))
+        AddSale("INV-1", cust, "CREDIT", Line(milk, 3, 5D, "PCS"), Line(bread, 2, 2D, "PCS"))
+        Dim ret = AddSale("RET-9", cust, "CREDIT", Line(milk, -1, 5D, "PCS"))
+        Exec("UPDATE sales_header SET is_return=1, return_ref='INV-1' WHERE invoice_id=" & ret)
+        Dim del = AddSale("INV-D", cust, "CASH", Line(milk, 1, 5D, "PCS"))
+        Exec("UPDATE sales_header SET remarks='DELETED by admin' WHERE invoice_id=" & del)
+        AddSale("INV-F", cust, "CASH", Line(milk, 1, 5D, "PCS"))
+        Dim fullRet = AddSale("RET-F", cust, "CASH", Line(milk, -1, 5D, "PCS"))
+        Exec("UPDATE sales_header SET is_return=1, return_ref='INV-F' WHERE invoice_id=" & fullRet)
+    End Sub
+
+    Private Function Find(f As frmSalesReturn, invNo As String) As List(Of String)
+        GetField(Of TextBox)(f, "txtInvoiceNo").Text = invNo
+        Using d As New Dialogs()
+            GetField(Of Button)(f, "btnFind").PerformClick()
+            Return d.Seen
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub J16_FindByTypedNumberOrPicker_WithRefusals()
+        Seed()
+        Dim f As New frmSalesReturn()
+        f.Show()
+        Dim grid = GetField(Of DataGridView)(f, "gridItems")
+        Assert.Contains("already a Return Invoice", Find(f, "RET-9").Single())
+        Assert.Contains("deleted", Find(f, "INV-D").Single())
+        Assert.Contains("Not Found", Find(f, "INV-404").Single())
+        Assert.Contains("ALL items", Find(f, "INV-F").Single())
+
+        Assert.Empty(Find(f, " inv-1 "))
+        Assert.Equal(2, grid.Rows.Count)
+        Assert.Equal(2D, Convert.ToDecimal(grid.Rows(0).Cells("colSoldQty").Value))
+        Assert.Equal("Return Total: AED 14.00", GetField(Of Label)(f, "lblReturnTotal").Text)
+
+        grid.Rows.Clear()
+        Dim pick As Action(Of Form) = Sub(h)
+                                          Dim hg = GetField(Of DataGridView)(h, "gridReport")
+                                          hg.ClearSelection()
+                                          hg.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("Invoice No").Value) = "INV-1").Selected = True
+                                          GetField(Of Button)(h, "btnEdit").PerformClick()
+                                      End Sub
+        GetField(Of TextBox)(f, "txtInvoiceNo").Text = ""
+        Using d As New Dialogs(pick)
+            GetField(Of Button)(f, "btnFind").PerformClick()
+        End Using
+        Assert.Equal("INV-1", GetField(Of TextBox)(f, "txtInvoiceNo").Text)
+        Assert.Equal(2, grid.Rows.Count)
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub J17_TickRowClickAndTypedQty_ClampedWithAlert()
+        Seed()
+        Dim f As New frmSalesReturn()
+        f.Show()
+        Find(f, "INV-1")
+        Dim grid = GetField(Of DataGridView)(f, "gridItems")
+        Dim total = GetField(Of Label)(f, "lblReturnTotal")
+
+        grid.Rows(1).Cells("colSelect").Value = False
+        CallPrivate(f, "Grid_CellContentClick", grid, New DataGridViewCellEventArgs(grid.Columns("colSelect").Index, 1))
+        Assert.Equal("Return Total: AED 10.00", total.Text)
+
+        CallPrivate(f, "Grid_CellClick", grid, New DataGridViewCellEventArgs(grid.Columns("colName").Index, 0))
+        Assert.False(CBool(grid.Rows(0).Cells("colSelect").Value))
+        Assert.Equal("Return Total: AED 0.00", total.Text)
+
+        grid.Rows(1).Cells("colReturnQty").Value = "9"
+        Using d As New Dialogs()
+            CallPrivate(f, "UpdateReturnTotal", Nothing, Nothing)
+            Assert.Contains("cannot exceed", d.Seen.Single())
+        End Using
+        Assert.Equal(2D, GetSafeDec(grid.Rows(1).Cells("colReturnQty").Value))
+        Assert.True(CBool(grid.Rows(1).Cells("colSelect").Value))
+        Assert.Equal("Return Total: AED 4.00", total.Text)
+        f.Close()
+    End Sub
+
+End Class

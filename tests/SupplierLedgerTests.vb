@@ -1,0 +1,75 @@
+Public Class SupplierLedgerTests
+
+    Private supp As Integer
+
+    Private Function OpenShown() As frmSupplierLedger
+        ResetDb()
+        Dim p = AddProduct("Salt", "SL", "501", 0)
+        Exec("INSERT INTO suppliers (company_name, balance) VALUES ('Zeta Trading', 0)")
+        supp = CInt(Exec("INSERT INTO suppliers (company_name, balance) VALUES ('Alpha Foods', 250)"))
+        Dim p1 = AddPurchase("A-1", supp, "CREDIT", "", Line(p, 10, 300D))
+        Dim p2 = AddPurchase("A-2", supp, "CASH", "", Line(p, 5, 100D))
+        Dim r1 = AddPurchase("PR-A", supp, "CREDIT", "", Line(p, -1, -30D))
+        Exec($"UPDATE purchase_header SET is_return=1, return_ref='{p1}' WHERE purchase_id={r1}")
+        Exec($"INSERT INTO supplier_ledger (supp_id, txn_date, description, debit, credit, balance, purchase_id) VALUES
+              ({supp}, NOW(), 'Purchase (CREDIT) Inv A-1', 0, 300, 300, {p1}),
+              ({supp}, NOW(), 'Purchase (CASH) Inv A-2', 0, 100, 400, {p2}),
+              ({supp}, NOW(), 'CASH Payment Inv A-2', 100, 0, 300, {p2}),
+              ({supp}, NOW(), 'Payment to supplier', 50, 0, 250, 0)")
+        Dim f As New frmSupplierLedger()
+        f.Show()
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub J21_SupplierListSortedByName()
+        Dim f = OpenShown()
+        Dim cmb = GetField(Of ComboBox)(f, "cmbSupplier")
+        Assert.Equal({"Alpha Foods", "Zeta Trading"}, cmb.Items.Cast(Of DataRowView).Select(Function(r) CStr(r("company_name"))).ToArray())
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub J22_ShowGroupsPerPurchase_WithBalanceAndPeriodTotals()
+        Dim f = OpenShown()
+        GetField(Of ComboBox)(f, "cmbSupplier").SelectedValue = supp
+        GetField(Of Button)(f, "btnShow").PerformClick()
+        Dim grid = GetField(Of DataGridView)(f, "gridLedger")
+        Assert.Equal(3, grid.Rows.Count)
+        Assert.Equal("Quick Purchase (CASH)", grid.Rows(1).Cells("Description").Value)
+        Assert.Equal(100D, Convert.ToDecimal(grid.Rows(1).Cells("Paid").Value))
+        Assert.Equal(0D, Convert.ToDecimal(grid.Rows(1).Cells("Purchased").Value))
+        Assert.Equal(300D, Convert.ToDecimal(grid.Rows(0).Cells("Purchased").Value))
+        Assert.Equal("Current Balance: AED 250.00", GetField(Of Label)(f, "lblBalanceDisplay").Text)
+        Assert.Equal("Total Purchase (Period): AED 400.00", GetField(Of Label)(f, "lblTotalPurchase").Text)
+        Assert.Equal("Total Returns (Period): AED 30.00", GetField(Of Label)(f, "lblTotalReturn").Text)
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub J23_J24_GenerateWritesHtmlStatement_AndShareCopiesImage()
+        Dim f = OpenShown()
+        GetField(Of ComboBox)(f, "cmbSupplier").SelectedValue = supp
+        GetField(Of Button)(f, "btnShow").PerformClick()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "belbetor-" & Guid.NewGuid().ToString("N"))
+        Global.BelbeTor.My.MySettings.Default.BillSaveFolder = folder
+        Using d As New Dialogs()
+            GetField(Of Button)(f, "btnPrint").PerformClick()
+            Assert.Contains("Report generated successfully", d.Seen(0))
+        End Using
+        Dim file = IO.Directory.GetFiles(IO.Path.Combine(folder, "Suppliers", "Alpha Foods"), "Statement_*.html").Single()
+        Dim html = IO.File.ReadAllText(file)
+        Assert.Contains("<h1>Supplier Statement: Alpha Foods</h1>", html)
+        Assert.Contains("<td>Quick Purchase (CASH)</td>", html)
+        Assert.Contains("Current Balance: AED 250.00", html)
+
+        Clipboard.Clear()
+        Using d As New Dialogs()
+            GetField(Of Button)(f, "btnShare").PerformClick()
+            Assert.Contains("copied to clipboard", d.Seen.Single())
+        End Using
+        Assert.True(Clipboard.ContainsImage())
+        f.Close()
+    End Sub
+
+End Class

@@ -1,9 +1,5 @@
 ' Bare declarations that let the build pass until the printing, dialogs and purchase-editor
 ' issues fill them.
-Public Class frmDailySummary
-    Inherits Form
-End Class
-
 Public Class frmNumPad
     Inherits Form
     Public EnteredValue As Decimal

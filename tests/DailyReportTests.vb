@@ -37,6 +37,37 @@ Public Class DailyReportTests
     End Sub
 
     <Fact>
+    Public Sub J2_ReprintPrintsTheSelectedBill_AReturnAsAReturn()
+        Seed()
+        Dim f As New frmDailyReport()
+        f.Show()
+        Dim grid = GetField(Of DataGridView)(f, "gridReport")
+        Dim reprint = GetField(Of Button)(f, "btnReprint")
+        grid.ClearSelection()
+        grid.Rows(2).Selected = True
+        Dim text = Printed(Sub() reprint.PerformClick())
+        Assert.Contains("TAX INVOICE", text)
+        Assert.Contains("INV-1", text)
+        Assert.Contains("Ahmed", text)
+        Assert.Contains("1. Milk", text)
+        Assert.Contains("10.00", text)
+
+        grid.ClearSelection()
+        grid.Rows(0).Selected = True
+        text = Printed(Sub() reprint.PerformClick())
+        Assert.Contains("SALES RETURN", text)
+        Assert.Contains("RET-3", text)
+        Assert.False(IsReturnReceipt)
+
+        grid.ClearSelection()
+        Using d As New Dialogs()
+            reprint.PerformClick()
+            Assert.Contains("select a bill to reprint", d.Seen.Single())
+        End Using
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub J3_SelectionMode_DoubleClickHandsBackTheBill()
         Seed()
         Dim f As New frmDailyReport With {.IsSelectionMode = True}

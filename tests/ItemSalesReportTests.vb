@@ -1,7 +1,7 @@
 Public Class ItemSalesReportTests
 
     <Fact>
-    Public Sub J5_GroupsByProductAndRate_WithPaymentCards()
+    Public Sub J5_J6_GroupsByProductAndRate_WithPaymentCards_AndPrintsTheSummary()
         ResetDb()
         Dim a = AddProduct("Rice", "R1", "201", 50)
         Dim b = AddProduct("Oil", "O1", "202", 50)
@@ -22,6 +22,20 @@ Public Class ItemSalesReportTests
         Assert.Equal("AED 27.00", GetField(Of Label)(f, "lblCash").Text)
         Assert.Equal("AED 12.00", GetField(Of Label)(f, "lblCard").Text)
         Assert.Equal("AED 30.00", GetField(Of Label)(f, "lblCredit").Text)
+
+        Dim text = Printed(Sub() FindButton(f, "PRINT").PerformClick())
+        Assert.Contains("PRODUCT WISE SALES REPORT", text)
+        Assert.Contains("Period: " & Now.ToString("dd-MMM-yyyy") & " to " & Now.ToString("dd-MMM-yyyy"), text)
+        Assert.Matches("Rice\s+5 x 10.00\s+50.00", text)
+        Assert.Matches("TOTAL SALES\s+69.00", text)
+        Assert.Matches("CREDIT\s+30.00", text)
+
+        GetField(Of DateTimePicker)(f, "dtpFrom").Value = Now.AddDays(1)
+        Assert.Equal(0, grid.Rows.Count)
+        Using d As New Dialogs()
+            FindButton(f, "PRINT").PerformClick()
+            Assert.Equal("No data to print.", d.Seen.Single())
+        End Using
         f.Close()
     End Sub
 

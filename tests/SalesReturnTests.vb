@@ -85,4 +85,39 @@ Public Class SalesReturnTests
         f.Close()
     End Sub
 
+    <Fact>
+    Public Sub J19_ProcessCreditReturn_CreditNoteStockTimesPackBalanceLedgerLogAndReceipt()
+        Seed()
+        Exec($"INSERT INTO product_packaging (prod_id, pack_name, qty_multiplier) VALUES ({bread}, 'BOX', 12)")
+        Dim inv = AddSale("INV-B", cust, "CREDIT", Line(bread, 2, 30D, "BOX"))
+        Assert.True(SignIn("1234"))
+        Dim f As New frmSalesReturn()
+        f.Show()
+        Find(f, "INV-B")
+        Dim grid = GetField(Of DataGridView)(f, "gridItems")
+        grid.Rows(0).Cells("colReturnQty").Value = 1
+        Dim text As String = Nothing
+        Using d As New Dialogs(Reply(DialogResult.Yes), Reply(DialogResult.OK))
+            text = Printed(Sub() GetField(Of Button)(f, "btnProcess").PerformClick())
+            Assert.Contains("Processed Successfully", d.Seen(1))
+        End Using
+
+        Dim retId = CInt(Scalar("SELECT MAX(invoice_id) FROM sales_header WHERE is_return=1"))
+        Assert.Equal("RET-" & retId, Scalar($"SELECT invoice_no FROM sales_header WHERE invoice_id={retId} AND return_ref='INV-B'"))
+        Assert.Equal(-30D, Dec($"SELECT grand_total FROM sales_header WHERE invoice_id={retId}"))
+        Assert.Equal(-1D, Dec($"SELECT qty FROM sales_details WHERE invoice_id={retId} AND unit_name='BOX'"))
+        Assert.Equal(22D, Dec($"SELECT stock_qty FROM products WHERE prod_id={bread}"))
+        Assert.Equal(70D, Dec($"SELECT current_balance FROM customers WHERE cust_id={cust}"))
+        Assert.Equal(70D, Dec($"SELECT balance FROM customer_ledger WHERE cust_id={cust} AND reference_no='RET-{retId}' AND credit=30"))
+        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM activity_log WHERE action='SALES_RETURN' AND user_id=1"))
+
+        Assert.Contains("SALES RETURN", text)
+        Assert.Contains("RET-" & retId, text)
+        Assert.Contains("1. Bread", text)
+        Assert.Matches("TOTAL\s+AED 30.00", text)
+        Assert.Contains("SALES RETURN FOR INVOICE: INV-B", text)
+        Assert.False(IsReturnReceipt)
+        Assert.True(f.IsDisposed)
+    End Sub
+
 End Class

@@ -1,3 +1,4 @@
+Imports System.Diagnostics
 Imports System.Reflection
 Imports MySql.Data.MySqlClient
 
@@ -76,6 +77,30 @@ Public Module TestKit
             Exec($"INSERT INTO purchase_details (purchase_id, prod_id, qty, cost_price, vat_amt, total_amt) VALUES ({id}, {l(0)}, {l(1)}, {CDec(l(2)) / 1.05D / CDec(l(1)):0.0000}, {CDec(l(2)) - CDec(l(2)) / 1.05D:0.00}, {l(2)})")
         Next
         Return id
+    End Function
+
+    ''' <summary>
+    ''' Runs the action and returns the text of the PDF that the cups-pdf printer wrote for it.
+    ''' </summary>
+    Public Function Printed(act As Action) As String
+        Dim dir = IO.Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
+        IO.Directory.CreateDirectory(dir)
+        For Each old In IO.Directory.GetFiles(dir, "*.pdf")
+            IO.File.Delete(old)
+        Next
+        act()
+        Dim sw = Stopwatch.StartNew()
+        While sw.Elapsed.TotalSeconds < 60
+            Dim pdf = IO.Directory.GetFiles(dir, "*.pdf").FirstOrDefault()
+            If pdf IsNot Nothing Then
+                Dim p = Process.Start(New ProcessStartInfo("pdftotext", $"-layout ""{pdf}"" -") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+                Dim text = p.StandardOutput.ReadToEnd()
+                p.WaitForExit()
+                If p.ExitCode = 0 AndAlso text.Trim() <> "" Then Return text
+            End If
+            Threading.Thread.Sleep(300)
+        End While
+        Throw New TimeoutException("Nothing was printed.")
     End Function
 
     Public Function Line(ParamArray v() As Object) As Object()

@@ -17,6 +17,8 @@ Public Module modGlobal
 
     Public GlobalCompanyName As String = My.Settings.CompanyName
 
+    Private ProductCache As DataTable
+
     ''' <summary>
     ''' Opens dbConn when it is not already open. Calling it again while open just returns True,
     ''' so nested callers share the same connection.
@@ -132,6 +134,32 @@ Public Module modGlobal
         Finally
             If Not wasOpen Then DisconnectDB()
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' The products that the product list shows, read once and kept until InvalidateCache, which
+    ''' callers use after they change stock.
+    ''' </summary>
+    Public Function GetProductCache() As DataTable
+        If ProductCache IsNot Nothing Then Return ProductCache
+        Dim wasOpen As Boolean = dbConn IsNot Nothing AndAlso dbConn.State = ConnectionState.Open
+        Try
+            If ConnectDB() Then
+                Dim da As New MySqlDataAdapter("SELECT prod_id, item_code AS 'Item Code', barcode AS 'Barcode', item_name AS 'Product Name', stock_qty AS 'Stock' FROM products ORDER BY item_name", dbConn)
+                Dim dt As New DataTable
+                da.Fill(dt)
+                ProductCache = dt
+            End If
+        Catch ex As Exception
+            Alert("Error loading products: " & ex.Message, "")
+        Finally
+            If Not wasOpen Then DisconnectDB()
+        End Try
+        Return ProductCache
+    End Function
+
+    Public Sub InvalidateCache()
+        ProductCache = Nothing
     End Sub
 
     ''' <summary>

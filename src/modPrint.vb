@@ -56,7 +56,13 @@ Public Module modPrint
             DrawReceipt(g, 10, 10)
         End Using
         Clipboard.SetImage(bmp)
-        If path <> "" Then bmp.Save(path, ImageFormat.Png)
+        ' Written through a FileStream, so the path goes through the same file handling as the
+        ' folder that the caller created.
+        If path <> "" Then
+            Using fs As New IO.FileStream(path, IO.FileMode.Create)
+                bmp.Save(fs, ImageFormat.Png)
+            End Using
+        End If
     End Sub
 
     Public Sub PrintItemSalesSummary()

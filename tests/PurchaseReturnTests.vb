@@ -1,12 +1,14 @@
 Public Class PurchaseReturnTests
 
-    Private prod, supp, pid As Integer
+    Private prod, other, supp, pid As Integer
 
     Private Sub Seed(payType As String)
         ResetDb()
         prod = AddProduct("Flour", "FL", "401", 10)
+        other = AddProduct("Yeast", "YS", "402", 10)
         supp = CInt(Exec("INSERT INTO suppliers (company_name, balance) VALUES ('Mill LLC', 200)"))
         pid = AddPurchase("ML-1", supp, payType, "", Line(prod, 10, 52.5D))
+        AddPurchase("ML-2", supp, payType, "", Line(other, 4, 8D), Line(prod, 6, 30D))
         Dim ret = AddPurchase("PR-OLD", supp, payType, "", Line(prod, -1, -5.25D))
         Exec($"UPDATE purchase_header SET is_return=1, return_ref='{pid}' WHERE purchase_id={ret}")
         Dim voided = AddPurchase("ML-V", supp, payType, "VOID by admin", Line(prod, 1, 5D))
@@ -109,6 +111,65 @@ Public Class PurchaseReturnTests
         Assert.Equal(7D, Dec($"SELECT stock_qty FROM products WHERE prod_id={prod}"))
         Assert.Equal(184.25D, Dec($"SELECT balance FROM suppliers WHERE supp_id={supp}"))
         Assert.Equal(1L, Scalar($"SELECT COUNT(*) FROM supplier_ledger WHERE purchase_id={ret}"))
+    End Sub
+
+    ' Presses the number pad's keys, e.g. "1", "5", "OK".
+    Private Function Pad(ParamArray keys() As String) As Action(Of Form)
+        Return Sub(f)
+                   Assert.IsType(Of frmNumPad)(f)
+                   For Each k In keys
+                       FindAll(Of Button)(f).First(Function(b) b.Text = k).PerformClick()
+                   Next
+               End Sub
+    End Function
+
+    <Fact>
+    Public Sub J12_NumberPadValueLandsInReturnQty_ClampedToReturnable()
+        Seed("CREDIT")
+        Dim f As New frmPurchaseReturn()
+        f.Show()
+        Find(f, "ML-1")
+        Dim grid = GetField(Of DataGridView)(f, "gridItems")
+        Dim qtyCell = New DataGridViewCellEventArgs(grid.Columns("colReturnQty").Index, 0)
+        Using d As New Dialogs(Pad("4", ".", "5", "OK"))
+            CallPrivate(f, "Grid_CellClick", grid, qtyCell)
+        End Using
+        Assert.Equal(4.5D, GetSafeDec(grid.Rows(0).Cells("colReturnQty").Value))
+        Assert.Equal("Return Total: AED 23.63", GetField(Of Label)(f, "lblReturnTotal").Text)
+        Using d As New Dialogs(Pad("1", "5", "OK"), Reply(DialogResult.OK))
+            CallPrivate(f, "Grid_CellClick", grid, qtyCell)
+            Assert.Contains("Cannot return more than purchased quantity", d.Seen(1))
+        End Using
+        Assert.Equal(9D, GetSafeDec(grid.Rows(0).Cells("colReturnQty").Value))
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub J13_ScanBarcode_PickBill_LoadsWithProductTickedAndPadOpen()
+        Seed("CREDIT")
+        Dim f As New frmPurchaseReturn()
+        f.Show()
+        Dim pickBill As Action(Of Form) = Sub(h)
+                                              Dim hg = GetField(Of DataGridView)(h, "gridInvoices")
+                                              hg.ClearSelection()
+                                              hg.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("Invoice No").Value) = "ML-2").Selected = True
+                                              FindButton(h, "SELECT").PerformClick()
+                                          End Sub
+        Dim scan = GetField(Of TextBox)(f, "txtBarcodeScan")
+        scan.Text = "402"
+        Using d As New Dialogs(pickBill, Pad("3", "OK"))
+            PressEnter(f, "BarcodeScan_KeyDown", scan)
+            Assert.Contains("Yeast (PURCHASE History)", d.Seen(0))
+        End Using
+        Assert.Equal("ML-2", GetField(Of TextBox)(f, "txtInvoiceNo").Text)
+        Dim grid = GetField(Of DataGridView)(f, "gridItems")
+        Dim yeast = grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) CInt(r.Cells("colID").Value) = other)
+        Dim flour = grid.Rows.Cast(Of DataGridViewRow).Single(Function(r) CInt(r.Cells("colID").Value) = prod)
+        Assert.True(CBool(yeast.Cells("colSelect").Value))
+        Assert.Equal(3D, GetSafeDec(yeast.Cells("colReturnQty").Value))
+        Assert.False(CBool(flour.Cells("colSelect").Value))
+        Assert.Equal("Return Total: AED 6.00", GetField(Of Label)(f, "lblReturnTotal").Text)
+        f.Close()
     End Sub
 
 End Class

@@ -8,7 +8,7 @@ Public Class SalesReturnTests
         bread = AddProduct("Bread", "B1", "222", 10)
         cust = CInt(Exec("INSERT INTO customers (name, phone, current_balance) VALUES ('Ahmed', '050 123 4567', 100)"))
         AddSale("INV-1", cust, "CREDIT", Line(milk, 3, 5D, "PCS"), Line(bread, 2, 2D, "PCS"))
-        Dim ret = AddSale("RET-9", cust, "CREDIT", Line(milk, -1, 5D, "PCS"))
+        Dim ret = AddSale("RET-X", cust, "CREDIT", Line(milk, -1, 5D, "PCS"))
         Exec("UPDATE sales_header SET is_return=1, return_ref='INV-1' WHERE invoice_id=" & ret)
         Dim del = AddSale("INV-D", cust, "CASH", Line(milk, 1, 5D, "PCS"))
         Exec("UPDATE sales_header SET remarks='DELETED by admin' WHERE invoice_id=" & del)
@@ -31,7 +31,7 @@ Public Class SalesReturnTests
         Dim f As New frmSalesReturn()
         f.Show()
         Dim grid = GetField(Of DataGridView)(f, "gridItems")
-        Assert.Contains("already a Return Invoice", Find(f, "RET-9").Single())
+        Assert.Contains("already a Return Invoice", Find(f, "RET-X").Single())
         Assert.Contains("deleted", Find(f, "INV-D").Single())
         Assert.Contains("Not Found", Find(f, "INV-404").Single())
         Assert.Contains("ALL items", Find(f, "INV-F").Single())
@@ -118,6 +118,74 @@ Public Class SalesReturnTests
         Assert.Contains("SALES RETURN FOR INVOICE: INV-B", text)
         Assert.False(IsReturnReceipt)
         Assert.True(f.IsDisposed)
+    End Sub
+
+    <Fact>
+    Public Sub J18_ScanThroughProductList_PickBill_LoadsWithProductTicked()
+        Seed()
+        Dim f As New frmSalesReturn()
+        f.Show()
+        Dim pickProduct As Action(Of Form) = Sub(h)
+                                                 FindAll(Of TextBox)(h).First().Text = "brea"
+                                                 Assert.Equal(1, FindAll(Of DataGridView)(h).First().Rows.Count)
+                                                 FindButton(h, "SELECT").PerformClick()
+                                             End Sub
+        Dim pickBill As Action(Of Form) = Sub(h) FindButton(h, "SELECT").PerformClick()
+        Dim scan = GetField(Of TextBox)(f, "txtBarcodeScan")
+        Using d As New Dialogs(pickProduct, pickBill)
+            PressEnter(f, "BarcodeScan_KeyDown", scan)
+            Assert.Contains("Bread (SALES History)", d.Seen(1))
+        End Using
+        Assert.Equal("INV-1", GetField(Of TextBox)(f, "txtInvoiceNo").Text)
+        Dim grid = GetField(Of DataGridView)(f, "gridItems")
+        Assert.True(CBool(grid.Rows(1).Cells("colSelect").Value))
+        Assert.Equal(bread, CInt(grid.Rows(1).Cells("colID").Value))
+        Assert.False(CBool(grid.Rows(0).Cells("colSelect").Value))
+        Assert.Equal("Return Total: AED 4.00", GetField(Of Label)(f, "lblReturnTotal").Text)
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub J20_ProcessAndShare_SavesPng_OpensWaitFormWithPhone_AndRefreshesProductCache()
+        Seed()
+        Dim shopper = CInt(Exec("INSERT INTO customers (name, phone) VALUES ('Sara', '50 765 4321')"))
+        AddSale("INV-S", shopper, "CASH", Line(milk, 2, 5D, "PCS"))
+        Dim noPhone = CInt(Exec("INSERT INTO customers (name) VALUES ('Omar')"))
+        AddSale("INV-N", noPhone, "CASH", Line(milk, 1, 5D, "PCS"))
+        Assert.True(SignIn("1234"))
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "belbetor-" & Guid.NewGuid().ToString("N"))
+        Global.BelbeTor.My.MySettings.Default.BillSaveFolder = folder
+        Global.BelbeTor.My.MySettings.Default.SaveBillsLocally = True
+        InvalidateCache()
+        Assert.Equal(10D, GetSafeDec(GetProductCache().Select("prod_id=" & milk)(0)("Stock")))
+
+        Dim wait As frmWhatsAppWait = Nothing
+        Dim answerWait As Action(Of Form) = Sub(h)
+                                                wait = CType(h, frmWhatsAppWait)
+                                                FindButton(h, "DONE").PerformClick()
+                                            End Sub
+        Dim f As New frmSalesReturn()
+        f.Show()
+        Find(f, "INV-S")
+        Clipboard.Clear()
+        Using d As New Dialogs(Reply(DialogResult.Yes), answerWait, Reply(DialogResult.OK))
+            FindButton(f, "SHARE").PerformClick()
+        End Using
+        Dim retNo = CStr(Scalar("SELECT invoice_no FROM sales_header WHERE return_ref='INV-S'"))
+        Assert.True(IO.File.Exists(IO.Path.Combine(folder, "Sara", retNo & ".png")))
+        Assert.True(Clipboard.ContainsImage())
+        Assert.Equal("971507654321", wait.TargetPhone)
+        Assert.StartsWith("https://web.whatsapp.com/send?phone=971507654321&text=", wait.TargetUrl)
+        Assert.Equal(12D, GetSafeDec(GetProductCache().Select("prod_id=" & milk)(0)("Stock")))
+
+        Global.BelbeTor.My.MySettings.Default.SaveBillsLocally = False
+        f = New frmSalesReturn()
+        f.Show()
+        Find(f, "INV-N")
+        Using d As New Dialogs(Reply(DialogResult.Yes), Reply(DialogResult.OK), Reply(DialogResult.OK))
+            FindButton(f, "SHARE").PerformClick()
+            Assert.Equal("Customer does not have a valid phone number recorded.", d.Seen(1))
+        End Using
     End Sub
 
 End Class

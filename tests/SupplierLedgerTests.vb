@@ -22,10 +22,25 @@ Public Class SupplierLedgerTests
     End Function
 
     <Fact>
-    Public Sub J21_SupplierListSortedByName()
+    Public Sub J21_SupplierList_AndSearchAddPick()
         Dim f = OpenShown()
         Dim cmb = GetField(Of ComboBox)(f, "cmbSupplier")
         Assert.Equal({"Alpha Foods", "Zeta Trading"}, cmb.Items.Cast(Of DataRowView).Select(Function(r) CStr(r("company_name"))).ToArray())
+
+        Dim searchAddPick As Action(Of Form) = Sub(h)
+                                                   Dim grid = FindAll(Of DataGridView)(h).First()
+                                                   FindAll(Of TextBox)(h).First().Text = "zeta"
+                                                   Assert.Equal(1, grid.Rows.Count)
+                                                   FindButton(h, "NEW").PerformClick()
+                                                   Assert.Equal(3, grid.Rows.Count)
+                                                   Assert.Equal("Beta Traders", grid.SelectedRows(0).Cells("Company").Value)
+                                                   FindButton(h, "SELECT").PerformClick()
+                                               End Sub
+        Using d As New Dialogs(searchAddPick, Reply(DialogResult.OK, "Beta Traders"))
+            GetField(Of Button)(f, "btnSearch").PerformClick()
+        End Using
+        Assert.Equal("Beta Traders", cmb.Text)
+        Assert.Equal(3, cmb.Items.Count)
         f.Close()
     End Sub
 

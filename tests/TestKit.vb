@@ -177,7 +177,9 @@ Public Class Dialogs
                 handled.Add(f)
                 Seen.Add(DialogText(f))
                 Dim act = If(answers.Count > 0, answers.Dequeue(), Reply(DialogResult.OK))
-                act(f)
+                ' Run from the message loop, not inside this tick, so that a dialog the answer
+                ' opens is answered too.
+                f.BeginInvoke(act, f)
                 Return
             End If
         Next

@@ -801,6 +801,7 @@ Public Class frmPurchaseReturn
                     trans.Commit()
                     Alert("Return Processed Successfully!", "")
                     LogActivity("PURCHASE RETURN", "Processed return for Purchase ID: " & CurrentPurchaseID & " Amount: " & refund)
+                    Me.DialogResult = DialogResult.OK
                     Me.Close()
 
                 Catch ex As Exception

@@ -17,26 +17,18 @@ Public Class PurchaseReturnTests
         Exec($"UPDATE purchase_header SET is_return=1, return_ref='{full}' WHERE purchase_id={fullRet}")
     End Sub
 
-    Private Function Find(f As frmPurchaseReturn, invNo As String) As List(Of String)
-        GetField(Of TextBox)(f, "txtInvoiceNo").Text = invNo
-        Using d As New Dialogs()
-            GetField(Of Button)(f, "btnFind").PerformClick()
-            Return d.Seen
-        End Using
-    End Function
-
     <Fact>
     Public Sub J11_FindByNumberOrPicker_WithRefusals()
         Seed("CREDIT")
         Dim f As New frmPurchaseReturn()
         f.Show()
         Dim grid = GetField(Of DataGridView)(f, "gridItems")
-        Assert.Contains("already a Return Invoice", Find(f, "PR-OLD").Single())
-        Assert.Contains("voided", Find(f, "ML-V").Single())
-        Assert.Contains("Not Found", Find(f, "NOPE").Single())
-        Assert.Contains("ALL items", Find(f, "ML-F").Single())
+        Assert.Contains("already a Return Invoice", FindInvoice(f, "PR-OLD").Single())
+        Assert.Contains("voided", FindInvoice(f, "ML-V").Single())
+        Assert.Contains("Not Found", FindInvoice(f, "NOPE").Single())
+        Assert.Contains("ALL items", FindInvoice(f, "ML-F").Single())
 
-        Assert.Empty(Find(f, "ML-1"))
+        Assert.Empty(FindInvoice(f, "ML-1"))
         Assert.Equal(9D, Convert.ToDecimal(grid.Rows(0).Cells("colSoldQty").Value))
         Assert.Equal("5.25", grid.Rows(0).Cells("colPrice").Value)
         Assert.Equal("Return Total: AED 47.25", GetField(Of Label)(f, "lblReturnTotal").Text)
@@ -59,7 +51,7 @@ Public Class PurchaseReturnTests
     Private Function ProcessTwo() As Integer
         Dim f As New frmPurchaseReturn()
         f.Show()
-        Find(f, "ML-1")
+        FindInvoice(f, "ML-1")
         Dim grid = GetField(Of DataGridView)(f, "gridItems")
         grid.Rows(0).Cells("colReturnQty").Value = 2
         Using d As New Dialogs(Reply(DialogResult.Yes), Reply(DialogResult.OK))
@@ -128,7 +120,7 @@ Public Class PurchaseReturnTests
         Seed("CREDIT")
         Dim f As New frmPurchaseReturn()
         f.Show()
-        Find(f, "ML-1")
+        FindInvoice(f, "ML-1")
         Dim grid = GetField(Of DataGridView)(f, "gridItems")
         Dim qtyCell = New DataGridViewCellEventArgs(grid.Columns("colReturnQty").Index, 0)
         Using d As New Dialogs(Pad("4", ".", "5", "OK"))

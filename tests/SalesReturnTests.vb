@@ -17,26 +17,18 @@ Public Class SalesReturnTests
         Exec("UPDATE sales_header SET is_return=1, return_ref='INV-F' WHERE invoice_id=" & fullRet)
     End Sub
 
-    Private Function Find(f As frmSalesReturn, invNo As String) As List(Of String)
-        GetField(Of TextBox)(f, "txtInvoiceNo").Text = invNo
-        Using d As New Dialogs()
-            GetField(Of Button)(f, "btnFind").PerformClick()
-            Return d.Seen
-        End Using
-    End Function
-
     <Fact>
     Public Sub J16_FindByTypedNumberOrPicker_WithRefusals()
         Seed()
         Dim f As New frmSalesReturn()
         f.Show()
         Dim grid = GetField(Of DataGridView)(f, "gridItems")
-        Assert.Contains("already a Return Invoice", Find(f, "RET-X").Single())
-        Assert.Contains("deleted", Find(f, "INV-D").Single())
-        Assert.Contains("Not Found", Find(f, "INV-404").Single())
-        Assert.Contains("ALL items", Find(f, "INV-F").Single())
+        Assert.Contains("already a Return Invoice", FindInvoice(f, "RET-X").Single())
+        Assert.Contains("deleted", FindInvoice(f, "INV-D").Single())
+        Assert.Contains("Not Found", FindInvoice(f, "INV-404").Single())
+        Assert.Contains("ALL items", FindInvoice(f, "INV-F").Single())
 
-        Assert.Empty(Find(f, " inv-1 "))
+        Assert.Empty(FindInvoice(f, " inv-1 "))
         Assert.Equal(2, grid.Rows.Count)
         Assert.Equal(2D, Convert.ToDecimal(grid.Rows(0).Cells("colSoldQty").Value))
         Assert.Equal("Return Total: AED 14.00", GetField(Of Label)(f, "lblReturnTotal").Text)
@@ -62,7 +54,7 @@ Public Class SalesReturnTests
         Seed()
         Dim f As New frmSalesReturn()
         f.Show()
-        Find(f, "INV-1")
+        FindInvoice(f, "INV-1")
         Dim grid = GetField(Of DataGridView)(f, "gridItems")
         Dim total = GetField(Of Label)(f, "lblReturnTotal")
 
@@ -93,7 +85,7 @@ Public Class SalesReturnTests
         Assert.True(SignIn("1234"))
         Dim f As New frmSalesReturn()
         f.Show()
-        Find(f, "INV-B")
+        FindInvoice(f, "INV-B")
         Dim grid = GetField(Of DataGridView)(f, "gridItems")
         grid.Rows(0).Cells("colReturnQty").Value = 1
         Dim text As String = Nothing
@@ -166,7 +158,7 @@ Public Class SalesReturnTests
                                             End Sub
         Dim f As New frmSalesReturn()
         f.Show()
-        Find(f, "INV-S")
+        FindInvoice(f, "INV-S")
         Clipboard.Clear()
         Using d As New Dialogs(Reply(DialogResult.Yes), answerWait, Reply(DialogResult.OK))
             FindButton(f, "SHARE").PerformClick()
@@ -181,7 +173,7 @@ Public Class SalesReturnTests
         Global.BelbeTor.My.MySettings.Default.SaveBillsLocally = False
         f = New frmSalesReturn()
         f.Show()
-        Find(f, "INV-N")
+        FindInvoice(f, "INV-N")
         Using d As New Dialogs(Reply(DialogResult.Yes), Reply(DialogResult.OK), Reply(DialogResult.OK))
             FindButton(f, "SHARE").PerformClick()
             Assert.Equal("Customer does not have a valid phone number recorded.", d.Seen(1))

@@ -130,6 +130,15 @@ Public Module TestKit
         Return FindAll(Of Button)(parent).First(Function(b) b.Text.Contains(textPart))
     End Function
 
+    ''' <summary>Types an invoice number on a return screen and presses FIND; returns the messages.</summary>
+    Public Function FindInvoice(f As Form, invNo As String) As List(Of String)
+        GetField(Of TextBox)(f, "txtInvoiceNo").Text = invNo
+        Using d As New Dialogs()
+            GetField(Of Button)(f, "btnFind").PerformClick()
+            Return d.Seen
+        End Using
+    End Function
+
     ''' <summary>Presses Enter in a text box as a scanner would.</summary>
     Public Sub PressEnter(form As Form, handlerName As String, box As TextBox)
         CallPrivate(form, handlerName, box, New KeyEventArgs(Keys.Enter))

@@ -34,6 +34,11 @@ Public Module modGlobal
         End Try
     End Function
 
+    ' The helpers below close the connection only when they opened it themselves.
+    Private Function IsConnected() As Boolean
+        Return dbConn IsNot Nothing AndAlso dbConn.State = ConnectionState.Open
+    End Function
+
     Public Sub DisconnectDB()
         If dbConn IsNot Nothing AndAlso dbConn.State <> ConnectionState.Closed Then dbConn.Close()
     End Sub
@@ -68,7 +73,7 @@ Public Module modGlobal
     ''' permissions are set from the users row.
     ''' </summary>
     Public Function SignIn(pin As String) As Boolean
-        Dim wasOpen As Boolean = dbConn IsNot Nothing AndAlso dbConn.State = ConnectionState.Open
+        Dim wasOpen As Boolean = IsConnected()
         Try
             If ConnectDB() Then
                 Dim cmd As New MySqlCommand("SELECT user_id, can_delete_transactions, can_edit_purchases FROM users WHERE pin=@pin LIMIT 1", dbConn)
@@ -99,7 +104,7 @@ Public Module modGlobal
         Dim pin As String = InputBox("Enter an admin PIN to allow: " & action, "Permission Required")
         If pin = "" Then Return False
 
-        Dim wasOpen As Boolean = dbConn IsNot Nothing AndAlso dbConn.State = ConnectionState.Open
+        Dim wasOpen As Boolean = IsConnected()
         Dim ok As Boolean = False
         Try
             If ConnectDB() Then
@@ -121,7 +126,7 @@ Public Module modGlobal
     ''' Writes one activity_log row. A connection the caller already had open stays open.
     ''' </summary>
     Public Sub LogActivity(action As String, details As String)
-        Dim wasOpen As Boolean = dbConn IsNot Nothing AndAlso dbConn.State = ConnectionState.Open
+        Dim wasOpen As Boolean = IsConnected()
         Try
             If ConnectDB() Then
                 Dim cmd As New MySqlCommand("INSERT INTO activity_log (user_id, action, details, log_time) VALUES (@uid, @act, @det, NOW())", dbConn)
@@ -142,7 +147,7 @@ Public Module modGlobal
     ''' </summary>
     Public Function GetProductCache() As DataTable
         If ProductCache IsNot Nothing Then Return ProductCache
-        Dim wasOpen As Boolean = dbConn IsNot Nothing AndAlso dbConn.State = ConnectionState.Open
+        Dim wasOpen As Boolean = IsConnected()
         Try
             If ConnectDB() Then
                 Dim da As New MySqlDataAdapter("SELECT prod_id, item_code AS 'Item Code', barcode AS 'Barcode', item_name AS 'Product Name', stock_qty AS 'Stock' FROM products ORDER BY item_name", dbConn)

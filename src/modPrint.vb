@@ -22,6 +22,7 @@ Public Module modPrint
     Private ReadOnly fntBold As New Font("Segoe UI", 9, FontStyle.Bold)
     Private ReadOnly fntTitle As New Font("Segoe UI", 12, FontStyle.Bold)
     Private Const ReceiptWidth As Integer = 280
+    Private ReadOnly Separator As New String("-"c, 48)
 
     ' IsReturnReceipt is left as it is: the return screen sets it before filling the values.
     Public Sub ResetPrintingVariables()
@@ -99,7 +100,6 @@ Public Module modPrint
 
     ' Returns the y below the last line, so the caller knows the receipt's height.
     Private Function DrawReceipt(g As Graphics, x As Single, y As Single) As Single
-        Dim sep As String = New String("-"c, 48)
         WriteLine(g, x, y, GlobalCompanyName, fnt:=fntTitle, center:=True)
         WriteLine(g, x, y, If(IsReturnReceipt, "SALES RETURN (CREDIT NOTE)", "TAX INVOICE"), fnt:=fntBold, center:=True)
         WriteLine(g, x, y, "Invoice: " & PrintInvoiceNo, PrintDate)
@@ -107,7 +107,7 @@ Public Module modPrint
         If PrintCustPhone <> "" Then WriteLine(g, x, y, "Phone: " & PrintCustPhone)
         If PrintCustAddress <> "" Then WriteLine(g, x, y, "Address: " & PrintCustAddress)
         If PrintCustTRN <> "" Then WriteLine(g, x, y, "TRN: " & PrintCustTRN)
-        WriteLine(g, x, y, sep)
+        WriteLine(g, x, y, Separator)
 
         If PrintItems IsNot Nothing Then
             Dim hasSNo As Boolean = PrintItems.Columns.Contains("colSNo")
@@ -120,7 +120,7 @@ Public Module modPrint
             Next
         End If
 
-        WriteLine(g, x, y, sep)
+        WriteLine(g, x, y, Separator)
         WriteLine(g, x, y, "Sub Total", PrintSubTotal)
         WriteLine(g, x, y, "VAT", PrintVAT)
         WriteLine(g, x, y, "Round Off", PrintRoundOff)
@@ -135,14 +135,14 @@ Public Module modPrint
         WriteLine(g, x, y, GlobalCompanyName, fnt:=fntTitle, center:=True)
         WriteLine(g, x, y, "PRODUCT WISE SALES REPORT", fnt:=fntBold, center:=True)
         WriteLine(g, x, y, "Period: " & Rep_ItemSales_DateFrom & " to " & Rep_ItemSales_DateTo)
-        WriteLine(g, x, y, New String("-"c, 48))
+        WriteLine(g, x, y, Separator)
         If Rep_ItemSales_Table IsNot Nothing Then
             For Each r As DataRow In Rep_ItemSales_Table.Rows
                 WriteLine(g, x, y, r("Product").ToString())
                 WriteLine(g, x, y, "    " & GetSafeDec(r("Qty")).ToString("0.###") & " x " & GetSafeDec(r("Rate")).ToString("N2"), GetSafeDec(r("Total")).ToString("N2"))
             Next
         End If
-        WriteLine(g, x, y, New String("-"c, 48))
+        WriteLine(g, x, y, Separator)
         WriteLine(g, x, y, "TOTAL SALES", Rep_ItemSales_Total.ToString("N2"), fntBold)
         WriteLine(g, x, y, "CASH", Rep_ItemSales_Cash.ToString("N2"))
         WriteLine(g, x, y, "CARD", Rep_ItemSales_Card.ToString("N2"))

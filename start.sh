@@ -12,4 +12,6 @@ if ! mariadb -e "USE belbetor" 2>/dev/null; then
 fi
 dotnet build src/BelbeTor.vbproj -nologo -v q
 cd src/bin/Debug/net48
+# An empty BillSaveFolder becomes $HOME/POS_Bills in the built config (C:\POS_Bills fails under Mono).
+sed -i -E "/name=\"BillSaveFolder\"/,/<\/setting>/ s#<value */>|<value></value>#<value>$HOME/POS_Bills</value>#" BelbeTor.exe.config
 MONO_IOMAP=all exec mono BelbeTor.exe

@@ -146,8 +146,8 @@ Public Class SalesReturnTests
         AddSale("INV-N", noPhone, "CASH", Line(milk, 1, 5D, "PCS"))
         Assert.True(SignIn("1234"))
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "belbetor-" & Guid.NewGuid().ToString("N"))
-        Global.BelbeTor.My.MySettings.Default.BillSaveFolder = folder
-        Global.BelbeTor.My.MySettings.Default.SaveBillsLocally = True
+        Global.BelbeTor.My.MySettings.Default("BillSaveFolder") = folder
+        Global.BelbeTor.My.MySettings.Default("SaveBillsLocally") = True
         InvalidateCache()
         Assert.Equal(10D, GetSafeDec(GetProductCache().Select("prod_id=" & milk)(0)("Stock")))
 
@@ -170,7 +170,7 @@ Public Class SalesReturnTests
         Assert.StartsWith("https://web.whatsapp.com/send?phone=971507654321&text=", wait.TargetUrl)
         Assert.Equal(12D, GetSafeDec(GetProductCache().Select("prod_id=" & milk)(0)("Stock")))
 
-        Global.BelbeTor.My.MySettings.Default.SaveBillsLocally = False
+        Global.BelbeTor.My.MySettings.Default("SaveBillsLocally") = False
         f = New frmSalesReturn()
         f.Show()
         FindInvoice(f, "INV-N")

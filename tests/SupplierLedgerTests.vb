@@ -67,7 +67,7 @@ Public Class SupplierLedgerTests
         GetField(Of ComboBox)(f, "cmbSupplier").SelectedValue = supp
         GetField(Of Button)(f, "btnShow").PerformClick()
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "belbetor-" & Guid.NewGuid().ToString("N"))
-        Global.BelbeTor.My.MySettings.Default.BillSaveFolder = folder
+        Global.BelbeTor.My.MySettings.Default("BillSaveFolder") = folder
         Using d As New Dialogs()
             GetField(Of Button)(f, "btnPrint").PerformClick()
             Assert.Contains("Report generated successfully", d.Seen(0))

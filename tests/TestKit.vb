@@ -14,7 +14,7 @@ Public Module TestKit
 
     ''' <summary>Recreates every table from db/schema.sql and points the program at it.</summary>
     Public Sub ResetDb()
-        Global.BelbeTor.My.MySettings.Default.ConnectionString = TestConn
+        Global.BelbeTor.My.MySettings.Default("ConnectionString") = TestConn
         If dbConn IsNot Nothing Then DisconnectDB()
         dbConn = New MySqlConnection(TestConn)
         Dim schema = IO.File.ReadAllText(IO.Path.Combine(RepoRoot(), "db", "schema.sql"))

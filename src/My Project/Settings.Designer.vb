@@ -22,48 +22,36 @@ Namespace My
             End Get
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("False")>
-        Public Property SaveBillsLocally() As Boolean
+        Public ReadOnly Property SaveBillsLocally() As Boolean
             Get
                 Return CType(Me("SaveBillsLocally"), Boolean)
             End Get
-            Set
-                Me("SaveBillsLocally") = Value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("")>
-        Public Property BillSaveFolder() As String
+        Public ReadOnly Property BillSaveFolder() As String
             Get
                 Return CType(Me("BillSaveFolder"), String)
             End Get
-            Set
-                Me("BillSaveFolder") = Value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("Server=127.0.0.1;Port=3306;Database=belbetor;Uid=belbetor;Pwd=belbetor;SslMode=None")>
-        Public Property ConnectionString() As String
+        Public ReadOnly Property ConnectionString() As String
             Get
                 Return CType(Me("ConnectionString"), String)
             End Get
-            Set
-                Me("ConnectionString") = Value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("BelbeTor")>
-        Public Property CompanyName() As String
+        Public ReadOnly Property CompanyName() As String
             Get
                 Return CType(Me("CompanyName"), String)
             End Get
-            Set
-                Me("CompanyName") = Value
-            End Set
         End Property
     End Class
 End Namespace

@@ -544,6 +544,9 @@ Public Class frmDailyReport
             ' Any exception from setting the first displayed row is ignored, so a failed scroll
             ' just leaves the grid where it was.
             dgv.FirstDisplayedScrollingRowIndex = newIndex
+            ' Mono only stores that index; making a row of the new page current scrolls to it, the
+            ' page's last row going down, so that the page starts at newIndex on both.
+            dgv.CurrentCell = dgv.Rows(If(direction > 0, Math.Min(newIndex + rowsToScroll - 1, dgv.Rows.Count - 1), newIndex)).Cells(dgv.Columns.Cast(Of DataGridViewColumn)().First(Function(c) c.Visible).Index)
         Catch
         End Try
     End Sub

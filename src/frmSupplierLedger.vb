@@ -418,7 +418,7 @@ Public Class frmSupplierLedger
 
         Try
             ' 1. Capture Grid Image
-            Dim w As Integer = gridLedger.Columns.GetColumnsWidth(DataGridViewElementStates.Visible) + gridLedger.RowHeadersWidth + 20
+            Dim w As Integer = gridLedger.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Sum(Function(c) c.Width) + gridLedger.RowHeadersWidth + 20
             Dim h As Integer = gridLedger.Rows.GetRowsHeight(DataGridViewElementStates.Visible) + gridLedger.ColumnHeadersHeight + 20
 
             Dim imgGrid As New Bitmap(w, h)

@@ -106,10 +106,13 @@ Public Class DailyReportTests
         Dim grid = GetField(Of DataGridView)(f, "gridReport")
         Dim down = FindAll(Of Button)(grid.Parent).First(Function(b) b.Text = "▼")
         Dim up = FindAll(Of Button)(grid.Parent).First(Function(b) b.Text = "▲")
+        ' The row shown at the top of the grid, as drawn.
+        Dim shownTop = Function() grid.HitTest(5, grid.ColumnHeadersHeight + 5).RowIndex
         down.PerformClick()
-        Assert.True(grid.FirstDisplayedScrollingRowIndex > 0)
+        Assert.True(shownTop() > 0)
+        Assert.Equal(grid.FirstDisplayedScrollingRowIndex, shownTop())
         up.PerformClick()
-        Assert.Equal(0, grid.FirstDisplayedScrollingRowIndex)
+        Assert.Equal(0, shownTop())
 
         f.WindowState = FormWindowState.Normal
         f.Location = New Point(10, 10)

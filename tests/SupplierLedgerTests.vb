@@ -66,6 +66,7 @@ Public Class SupplierLedgerTests
         Dim f = OpenShown()
         GetField(Of ComboBox)(f, "cmbSupplier").SelectedValue = supp
         GetField(Of Button)(f, "btnShow").PerformClick()
+        Dim grid = GetField(Of DataGridView)(f, "gridLedger")
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "belbetor-" & Guid.NewGuid().ToString("N"))
         Global.BelbeTor.My.MySettings.Default("BillSaveFolder") = folder
         Using d As New Dialogs()
@@ -83,7 +84,7 @@ Public Class SupplierLedgerTests
             GetField(Of Button)(f, "btnShare").PerformClick()
             Assert.Contains("copied to clipboard", d.Seen.Single())
         End Using
-        Assert.True(Clipboard.ContainsImage())
+        Assert.True(ClipboardImage().Width >= grid.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Sum(Function(c) c.Width))
         f.Close()
     End Sub
 

@@ -103,6 +103,25 @@ Public Module TestKit
         Throw New TimeoutException("Nothing was printed.")
     End Function
 
+    ''' <summary>
+    ''' The image on the clipboard. Mono's Clipboard.GetImage gives Nothing here, so it is read
+    ''' through xclip as the serialised Bitmap that Mono offers to X.
+    ''' </summary>
+    Public Function ClipboardImage() As Bitmap
+        If Clipboard.GetImage() IsNot Nothing Then Return CType(Clipboard.GetImage(), Bitmap)
+        Dim p = Process.Start(New ProcessStartInfo("xclip", "-selection clipboard -t BITMAP -o") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim data As New IO.MemoryStream()
+        Dim copy = p.StandardOutput.BaseStream.CopyToAsync(data)
+        ' This process owns the clipboard, so its message loop must run while xclip reads it.
+        Dim sw = Stopwatch.StartNew()
+        While Not copy.IsCompleted AndAlso sw.Elapsed.TotalSeconds < 10
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+        data.Position = 0
+        Return CType(New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(data), Bitmap)
+    End Function
+
     Public Function Line(ParamArray v() As Object) As Object()
         Return v
     End Function

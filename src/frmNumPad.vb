@@ -42,14 +42,19 @@ Public Class frmNumPad
         Next
 
         AddHandler Me.KeyDown, Sub(s, e)
-                                   If e.KeyCode = Keys.Enter Then PressKey("OK")
-                                   If e.KeyCode = Keys.Escape Then PressKey("CANCEL")
                                    If e.KeyCode = Keys.Back Then PressKey("⌫")
                                End Sub
         AddHandler Me.KeyPress, Sub(s, e)
                                     If Char.IsDigit(e.KeyChar) OrElse e.KeyChar = "."c Then PressKey(e.KeyChar.ToString())
                                 End Sub
     End Sub
+
+    ' Enter and Esc are taken before the focused key button would click on them.
+    Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
+        If keyData = Keys.Enter Then PressKey("OK") : Return True
+        If keyData = Keys.Escape Then PressKey("CANCEL") : Return True
+        Return MyBase.ProcessCmdKey(msg, keyData)
+    End Function
 
     Private Sub PressKey(key As String)
         Select Case key

@@ -215,6 +215,7 @@ Public Class frmPurchase
                     End If
 
                     trans.Commit()
+                    InvalidateCache()
                     Alert("Purchase Updated Successfully!", "")
                     Me.DialogResult = DialogResult.OK
                     Me.Close()

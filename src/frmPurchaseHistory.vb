@@ -399,6 +399,7 @@ Public Class frmPurchaseHistory
                     delHead.ExecuteNonQuery()
 
                     transaction.Commit()
+                    InvalidateCache()
                     MsgBox("Purchase Voided Successfully!" & vbCrLf & "Data has been completely removed from  reports.", MsgBoxStyle.Information)
                     ' Reloading after the commit removes the voided row from the grid and
                     ' recalculates the total.

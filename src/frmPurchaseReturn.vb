@@ -218,6 +218,7 @@ Public Class frmPurchaseReturn
         If e.RowIndex >= 0 Then
             Dim col = gridItems.Columns(e.ColumnIndex).Name
             If col = "colReturnQty" Then
+                gridItems.EndEdit()
                 Dim currentVal As Decimal = 0
                 If IsNumeric(gridItems.Rows(e.RowIndex).Cells("colReturnQty").Value) Then
                     currentVal = Convert.ToDecimal(gridItems.Rows(e.RowIndex).Cells("colReturnQty").Value)
@@ -799,6 +800,7 @@ Public Class frmPurchaseReturn
                     ' has succeeded; the activity log is written after the commit, and the form
                     ' then closes.
                     trans.Commit()
+                    InvalidateCache()
                     Alert("Return Processed Successfully!", "")
                     LogActivity("PURCHASE RETURN", "Processed return for Purchase ID: " & CurrentPurchaseID & " Amount: " & refund)
                     Me.DialogResult = DialogResult.OK

@@ -131,6 +131,7 @@ Public Class frmSalesReturn
         AddHandler btnProcessShare.Click, Sub()
                                               SendWhatsAppOnReturn = True
                                               ProcessReturn(Nothing, Nothing)
+                                              SendWhatsAppOnReturn = False
                                           End Sub
         pnlBottom.Controls.Add(btnProcessShare)
     End Sub

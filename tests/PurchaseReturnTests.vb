@@ -66,7 +66,9 @@ Public Class PurchaseReturnTests
     Public Sub J14_ProcessCreditReturn_WritesDebitNoteStockBalanceLedgerAndLog()
         Seed("CREDIT")
         CurrentUserID = 1
+        Assert.Equal(10D, GetSafeDec(GetProductCache().Select("prod_id=" & prod)(0)("Stock")))
         Dim ret = ProcessTwo()
+        Assert.Equal(8D, GetSafeDec(GetProductCache().Select("prod_id=" & prod)(0)("Stock")))
         Assert.Equal(-10.5D, Dec($"SELECT grand_total FROM purchase_header WHERE purchase_id={ret} AND is_return=1 AND return_ref='{pid}'"))
         Assert.Equal(-2D, Dec($"SELECT qty FROM purchase_details WHERE purchase_id={ret}"))
         Assert.Equal(-10.5D, Dec($"SELECT total_amt FROM purchase_details WHERE purchase_id={ret}"))
@@ -133,6 +135,22 @@ Public Class PurchaseReturnTests
             Assert.Contains("Cannot return more than purchased quantity", d.Seen(1))
         End Using
         Assert.Equal(9D, GetSafeDec(grid.Rows(0).Cells("colReturnQty").Value))
+
+        ' A second click on the cell begins the grid's own edit before the pad opens. On the pad,
+        ' 3 then Enter with the first key focused is OK, and leaving the cell keeps the value.
+        grid.CurrentCell = grid.Rows(0).Cells("colReturnQty")
+        grid.BeginEdit(True)
+        Dim typed As Action(Of Form) = Sub(h)
+                                           Pad("3")(h)
+                                           PressKey(h, Keys.Enter)
+                                           If h.Visible Then h.Close()
+                                       End Sub
+        Using d As New Dialogs(typed)
+            CallPrivate(f, "Grid_CellClick", grid, qtyCell)
+        End Using
+        grid.EndEdit()
+        Assert.Equal(3D, GetSafeDec(grid.Rows(0).Cells("colReturnQty").Value))
+        Assert.Equal("Return Total: AED 15.75", GetField(Of Label)(f, "lblReturnTotal").Text)
         f.Close()
     End Sub
 

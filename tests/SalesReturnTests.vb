@@ -148,7 +148,6 @@ Public Class SalesReturnTests
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "belbetor-" & Guid.NewGuid().ToString("N"))
         Global.BelbeTor.My.MySettings.Default("BillSaveFolder") = folder
         Global.BelbeTor.My.MySettings.Default("SaveBillsLocally") = True
-        InvalidateCache()
         Assert.Equal(10D, GetSafeDec(GetProductCache().Select("prod_id=" & milk)(0)("Stock")))
 
         Dim wait As frmWhatsAppWait = Nothing
@@ -177,6 +176,24 @@ Public Class SalesReturnTests
         Using d As New Dialogs(Reply(DialogResult.Yes), Reply(DialogResult.OK), Reply(DialogResult.OK))
             FindButton(f, "SHARE").PerformClick()
             Assert.Equal("Customer does not have a valid phone number recorded.", d.Seen(1))
+        End Using
+
+        ' A share stopped before the commit leaves no share for the next plain PROCESS RETURN.
+        f = New frmSalesReturn()
+        f.Show()
+        FindInvoice(f, "INV-1")
+        Dim grid = GetField(Of DataGridView)(f, "gridItems")
+        For Each r As DataGridViewRow In grid.Rows
+            r.Cells("colReturnQty").Value = 0
+        Next
+        Using d As New Dialogs()
+            FindButton(f, "SHARE").PerformClick()
+            Assert.Contains("No items selected", d.Seen.Single())
+        End Using
+        grid.Rows(0).Cells("colReturnQty").Value = 1
+        Using d As New Dialogs(Reply(DialogResult.Yes), Reply(DialogResult.OK))
+            GetField(Of Button)(f, "btnProcess").PerformClick()
+            Assert.Equal(2, d.Seen.Count)
         End Using
     End Sub
 

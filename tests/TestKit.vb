@@ -24,6 +24,7 @@ Public Module TestKit
             cmd.ExecuteNonQuery()
         End Using
         CurrentUserID = 0 : CanDeleteTransactions = False : CanEditPurchases = False
+        InvalidateCache()
     End Sub
 
     Public Function RepoRoot() As String
@@ -161,6 +162,16 @@ Public Module TestKit
     ''' <summary>Presses Enter in a text box as a scanner would.</summary>
     Public Sub PressEnter(form As Form, handlerName As String, box As TextBox)
         CallPrivate(form, handlerName, box, New KeyEventArgs(Keys.Enter))
+    End Sub
+
+    ''' <summary>
+    ''' Presses a key on the form's focused control, through the same pre-processing and window
+    ''' procedure that the message loop gives a real key.
+    ''' </summary>
+    Public Sub PressKey(f As Form, key As Keys)
+        Dim target As Control = If(f.ActiveControl, f)
+        Dim m = Message.Create(target.Handle, &H100, New IntPtr(key), IntPtr.Zero)
+        If Not target.PreProcessMessage(m) Then target.WindowTarget.OnMessage(m)
     End Sub
 
     ''' <summary>

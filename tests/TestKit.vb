@@ -109,7 +109,8 @@ Public Module TestKit
     ''' through xclip as the serialised Bitmap that Mono offers to X.
     ''' </summary>
     Public Function ClipboardImage() As Bitmap
-        If Clipboard.GetImage() IsNot Nothing Then Return CType(Clipboard.GetImage(), Bitmap)
+        Dim img = Clipboard.GetImage()
+        If img IsNot Nothing Then Return CType(img, Bitmap)
         Dim p = Process.Start(New ProcessStartInfo("xclip", "-selection clipboard -t BITMAP -o") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Dim data As New IO.MemoryStream()
         Dim copy = p.StandardOutput.BaseStream.CopyToAsync(data)

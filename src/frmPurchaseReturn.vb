@@ -286,6 +286,10 @@ Public Class frmPurchaseReturn
         ' nothing to look up.
         If txtInvoiceNo.Text.Trim = "" AndAlso CurrentPurchaseID = 0 Then Exit Sub
 
+        ' CurrentPurchaseID no longer names the purchase on screen, so its rows go before the
+        ' lookup; a refused one then leaves nothing to process.
+        gridItems.Rows.Clear()
+
         Try
             If ConnectDB() Then
                 ' A known id, from the picker or left over in edit mode, is searched by primary
@@ -357,8 +361,8 @@ Public Class frmPurchaseReturn
                 cmdItem.Parameters.AddWithValue("@id", CurrentPurchaseID)
 
 
-                ' The grid is cleared only once the item query has run, so an exception before
-                ' this point leaves the previous rows on screen.
+                ' The grid was already emptied before the lookup; clearing it again here keeps the
+                ' rows below the only ones.
                 Dim r As MySqlDataReader = cmdItem.ExecuteReader
                 gridItems.Rows.Clear()
 
@@ -623,7 +627,7 @@ Public Class frmPurchaseReturn
                         Next
 
                         ' 3. Reverse Credit
-                        If CurrentPayType = "CREDIT" Then
+                        If CurrentPayType.ToUpper = "CREDIT" Then
                             ' Undoes the old refund on a credit supplier's balance before the new
                             ' refund is subtracted below. Example: an old 50 and a new 30 add 50
                             ' and then subtract 30, a net change of +20 against the state before
@@ -904,6 +908,7 @@ Public Class frmPurchaseReturn
                         ScannedProdIDOnly = prodID ' SET FILTER
 
                         LoadInvoice() ' Valid flow: Loads items, checks returns, updates totals
+                        ScannedProdIDOnly = 0 ' LoadInvoice leaves it set when it refuses the bill
 
                         ' UX: Highlight the filtered item
                         txtBarcodeScan.Clear()

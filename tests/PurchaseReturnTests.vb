@@ -32,6 +32,9 @@ Public Class PurchaseReturnTests
         Assert.Equal(9D, Convert.ToDecimal(grid.Rows(0).Cells("colSoldQty").Value))
         Assert.Equal("5.25", grid.Rows(0).Cells("colPrice").Value)
         Assert.Equal("Return Total: AED 47.25", GetField(Of Label)(f, "lblReturnTotal").Text)
+        ' A refused number after a load leaves no rows to be processed against it.
+        Assert.Contains("Not Found", FindInvoice(f, "NOPE").Single())
+        Assert.Equal(0, grid.Rows.Count)
 
         grid.Rows.Clear()
         Dim pick As Action(Of Form) = Sub(h)
@@ -91,6 +94,8 @@ Public Class PurchaseReturnTests
     Public Sub J15_EditReturn_UpdateRewritesIt()
         Seed("CREDIT")
         Dim ret = ProcessTwo()
+        ' A credit return stored in other letter case is still reversed on the balance.
+        Exec($"UPDATE purchase_header SET payment_type='Credit' WHERE purchase_id={ret}")
         Dim f As New frmPurchaseReturn With {.EditPurchaseID = ret}
         f.Show()
         Dim grid = GetField(Of DataGridView)(f, "gridItems")

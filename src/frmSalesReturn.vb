@@ -6,6 +6,11 @@ Public Class frmSalesReturn
     ''' </summary>
     Private CurrentInvoiceID As Integer = 0
     ''' <summary>
+    ''' The cleaned number that LoadInvoice matched for CurrentInvoiceID. The return header keeps it
+    ''' as return_ref, which LoadInvoice counts earlier returns by, whatever the box holds since.
+    ''' </summary>
+    Private CurrentInvoiceNo As String = ""
+    ''' <summary>
     ''' Customer of the original invoice. The return header uses it, and so do the credit-balance
     ''' update and the customer lookup for the receipt.
     ''' </summary>
@@ -255,6 +260,7 @@ Public Class frmSalesReturn
                     ' These fields are set only after both checks pass, so a refused invoice
                     ' leaves the previous values in place.
                     CurrentInvoiceID = CInt(r("invoice_id"))
+                    CurrentInvoiceNo = inv
                     CurrentCustID = CInt(r("cust_id"))
                     CurrentPayType = r("payment_type").ToString()
                     lblOriginalTotal.Text = "Original Total: AED " & Convert.ToDecimal(r("grand_total")).ToString("N2")
@@ -425,7 +431,7 @@ Public Class frmSalesReturn
                 cmd.Parameters.AddWithValue("@ex", -exclVAT)
                 cmd.Parameters.AddWithValue("@vt", -vatAmt)
                 cmd.Parameters.AddWithValue("@gt", -totAmt)
-                cmd.Parameters.AddWithValue("@orig", txtInvoiceNo.Text)
+                cmd.Parameters.AddWithValue("@orig", CurrentInvoiceNo)
 
                 cmd.ExecuteNonQuery()
                 ' The auto-increment id of the new header. It links the detail rows and produces
@@ -508,7 +514,10 @@ Public Class frmSalesReturn
                 ' Nothing is stored until this commit. Any exception before it reaches the Catch,
                 ' which rolls back header, details, stock and balance together.
                 sqlTrans.Commit()
-                LogActivity("SALES_RETURN", "Processed Return: " & retInvNo & " for Orig Inv: " & txtInvoiceNo.Text & " Total: " & totAmt.ToString("N2"))
+                ' Recorded: a later failure has nothing to roll back, and neither button may record
+                ' this invoice's return again.
+                sqlTrans = Nothing : CurrentInvoiceID = 0
+                LogActivity("SALES_RETURN", "Processed Return: " & retInvNo & " for Orig Inv: " & CurrentInvoiceNo & " Total: " & totAmt.ToString("N2"))
                 ' Disables the plain Process button so the same return is not recorded twice from
                 ' this form.
                 btnProcess.Enabled = False
@@ -528,14 +537,14 @@ Public Class frmSalesReturn
 
                 MsgBox("Sales Return Processed Successfully!", MsgBoxStyle.Information)
                 InvalidateCache()
-                ' The form closes only on success. On error it stays open with Process re-enabled
-                ' so staff can retry.
+                ' The form closes only on success. On an error before the commit it stays open with
+                ' Process re-enabled so staff can retry; after the commit Process stays off.
                 Me.Close()
             End If
         Catch ex As Exception
             If sqlTrans IsNot Nothing Then sqlTrans.Rollback()
             Alert("Error Processing Return: " & ex.Message)
-            btnProcess.Enabled = True
+            btnProcess.Enabled = CurrentInvoiceID > 0
             Me.Show()
         Finally
             DisconnectDB()
@@ -590,7 +599,7 @@ Public Class frmSalesReturn
         PrintOldBalance = "0.00"
         PrintRoundOff = "0.00"
         PrintPaymentMode = CurrentPayType
-        PrintRemark = "SALES RETURN FOR INVOICE: " & txtInvoiceNo.Text
+        PrintRemark = "SALES RETURN FOR INVOICE: " & CurrentInvoiceNo
 
         Dim dt As New DataTable
 
@@ -685,6 +694,7 @@ Public Class frmSalesReturn
                         ' product and then resets it.
                         ScannedProdIDOnly = foundProdID ' Only show this item for refund
                         LoadInvoice()
+                        ScannedProdIDOnly = 0 ' LoadInvoice leaves it set when it refuses the bill
                         txtBarcodeScan.Clear()
                         ' Scroll cell logic
                         For Each r As DataGridViewRow In gridItems.Rows
@@ -718,7 +728,7 @@ Public Class frmSalesReturn
 
             ' Newlines are written pre-encoded as %0A because the message is placed directly into
             ' the share URL.
-            Dim msg = "*SALES RETURN PROCESSED*%0A%0A"
+            Dim msg = "*SALES RETURN PROCESSED*%0A%0A" & "Return No: " & retInvNo & "%0ARefund Total: AED " & rTotStr & "%0A%0A" & cName
 
             Dim fPath As String = ""
             Dim folderPath As String = ""

@@ -85,7 +85,7 @@ Public Class SalesReturnTests
         Assert.True(SignIn("1234"))
         Dim f As New frmSalesReturn()
         f.Show()
-        FindInvoice(f, "INV-B")
+        FindInvoice(f, " inv-b ")
         Dim grid = GetField(Of DataGridView)(f, "gridItems")
         grid.Rows(0).Cells("colReturnQty").Value = 1
         Dim text As String = Nothing
@@ -110,6 +110,25 @@ Public Class SalesReturnTests
         Assert.Contains("SALES RETURN FOR INVOICE: INV-B", text)
         Assert.False(IsReturnReceipt)
         Assert.True(f.IsDisposed)
+
+        ' A print failure after the commit leaves the return recorded once, and neither button
+        ' records it again.
+        f = New frmSalesReturn()
+        f.Show()
+        FindInvoice(f, "INV-B")
+        WithoutPrinter(Sub()
+                           Using d As New Dialogs(Reply(DialogResult.Yes), Reply(DialogResult.OK))
+                               GetField(Of Button)(f, "btnProcess").PerformClick()
+                               Assert.Contains("Error Processing Return", d.Seen(1))
+                           End Using
+                       End Sub)
+        Using d As New Dialogs(Reply(DialogResult.Yes), Reply(DialogResult.OK))
+            FindButton(f, "SHARE").PerformClick()
+            Assert.Empty(d.Seen)
+        End Using
+        Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM sales_header WHERE return_ref='INV-B'"))
+        Assert.False(GetField(Of Button)(f, "btnProcess").Enabled)
+        f.Close()
     End Sub
 
     <Fact>

@@ -124,6 +124,24 @@ Public Module TestKit
         Return CType(New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(data), Bitmap)
     End Function
 
+    ''' <summary>
+    ''' Runs the action with the cups-pdf printer removed, as when the shop's printer is gone, then
+    ''' puts it back as the default. Mono reads the printers again when they are listed.
+    ''' </summary>
+    Public Sub WithoutPrinter(act As Action)
+        Dim lpadmin = Sub(args As String)
+                          Process.Start("lpadmin", args).WaitForExit()
+                          Dim count = Printing.PrinterSettings.InstalledPrinters.Count
+                      End Sub
+        lpadmin("-x PDF")
+        Try
+            act()
+        Finally
+            lpadmin("-p PDF -v cups-pdf:/ -m lsb/usr/cups-pdf/CUPS-PDF_noopt.ppd -E")
+            lpadmin("-d PDF")
+        End Try
+    End Sub
+
     Public Function Line(ParamArray v() As Object) As Object()
         Return v
     End Function

@@ -110,7 +110,7 @@ Public Class frmDailyReport
         pnlHeader.Controls.Add(lblTotalSales)
 
         ' Delete Button (or Edit Button in Selection Mode)
-        btnAction = New Button() With {.Location = New Point(530, 20), .Size = New Size(150, 40), .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 10, FontStyle.Bold)}
+        btnAction = New Button() With {.Location = New Point(690, 25), .Size = New Size(100, 40), .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe UI", 10, FontStyle.Bold)}
         pnlHeader.Controls.Add(btnAction)
 
         btnReprint = New Button() With {.Text = "🖨 Reprint", .Size = New Size(100, 40), .Location = New Point(580, 25), .BackColor = Color.Orange, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
@@ -511,12 +511,14 @@ Public Class frmDailyReport
                 Dim da As New MySqlDataAdapter(sql, dbConn)
                 da.SelectCommand.Parameters.AddWithValue("@id", invID)
 
-                ' Errors during the fill are caught and ignored, so a failed query leaves the
-                ' items grid unchanged with no alert.
+                ' A failed fill empties the items grid and says why, so no earlier bill's items
+                ' stay under the new selection.
                 da.Fill(dt)
                 gridItems.DataSource = dt
             End If
-        Catch
+        Catch ex As Exception
+            gridItems.DataSource = Nothing
+            Alert("Error loading bill items: " & ex.Message, "")
         Finally
             DisconnectDB()
         End Try

@@ -98,6 +98,7 @@ Public Class DailyReportTests
         f.Show()
         Dim del = GetField(Of Button)(f, "btnAction")
         Assert.True(del.Visible)
+        Assert.False(del.Bounds.IntersectsWith(GetField(Of Button)(f, "btnReprint").Bounds))
         Using d As New Dialogs()
             del.PerformClick()
             Assert.Contains("Use POS 'History'", d.Seen.Single())

@@ -123,7 +123,7 @@ Public Class frmSupplierLedger
     ''' <summary>
     ''' Fills the combo box from a fresh table of all suppliers sorted by name, showing company_name
     ''' and carrying supp_id as the value. If ConnectDB returns False or any exception is thrown,
-    ''' the combo box keeps its previous list.
+    ''' the combo box keeps its previous list; an exception is also shown as a message.
     ''' </summary>
     Public Sub LoadSuppliers()
         Dim dt As New DataTable
@@ -135,7 +135,8 @@ Public Class frmSupplierLedger
                 cmbSupplier.DisplayMember = "company_name"
                 cmbSupplier.ValueMember = "supp_id"
             End If
-        Catch
+        Catch ex As Exception
+            Alert("Error loading suppliers: " & ex.Message, "")
         End Try
     End Sub
 
@@ -152,6 +153,7 @@ Public Class frmSupplierLedger
             LoadSuppliers()
             cmbSupplier.SelectedValue = f.SelectedID
         End If
+        f.Dispose()
     End Sub
 
     ''' <summary>
@@ -422,26 +424,33 @@ Public Class frmSupplierLedger
             Dim h As Integer = gridLedger.Rows.GetRowsHeight(DataGridViewElementStates.Visible) + gridLedger.ColumnHeadersHeight + 20
 
             Dim imgGrid As New Bitmap(w, h)
+            ' DrawToBitmap paints only what the grid shows, so it gets room for every row first. A
+            ' cell of row 0 made current takes a scrolled grid back to its top, on Mono too.
+            Dim cur As DataGridViewCell = gridLedger.CurrentCell
+            gridLedger.CurrentCell = gridLedger.Rows(0).Cells(If(cur Is Nothing, 0, cur.ColumnIndex))
+            gridLedger.Dock = DockStyle.None : gridLedger.Size = New Size(w, h)
             gridLedger.DrawToBitmap(imgGrid, New Rectangle(0, 0, w, h))
+            gridLedger.Dock = DockStyle.Fill : gridLedger.CurrentCell = cur
 
             ' 2. Create Final Image with Title and Summary
             Dim headerHeight As Integer = 100
             ' The final image is the grid height plus the band, so h = 280 makes it 380 pixels
             ' tall; the title lines at y 20, 50 and 75 all sit above y 100, where the grid starts.
             Dim finalImg As New Bitmap(w, h + headerHeight)
-            Using g As Graphics = Graphics.FromImage(finalImg)
+            Using g As Graphics = Graphics.FromImage(finalImg), fTitle As New Font("Segoe UI", 16, FontStyle.Bold), fSupplier As New Font("Segoe UI", 12), fPeriod As New Font("Segoe UI", 10)
                 ' Clearing fills the whole image first, so any part the grid image leaves
                 ' unpainted shows as WhiteSmoke.
                 g.Clear(Color.WhiteSmoke)
 
                 ' Draw Title
-                g.DrawString("SUPPLIER STATEMENT", New Font("Segoe UI", 16, FontStyle.Bold), Brushes.Black, 20, 20)
-                g.DrawString("Supplier: " & cmbSupplier.Text, New Font("Segoe UI", 12), Brushes.Black, 20, 50)
-                g.DrawString("Period: " & dtpFrom.Value.ToString("dd MMM yyyy") & " to " & dtpTo.Value.ToString("dd MMM yyyy"), New Font("Segoe UI", 10), Brushes.Gray, 20, 75)
+                g.DrawString("SUPPLIER STATEMENT", fTitle, Brushes.Black, 20, 20)
+                g.DrawString("Supplier: " & cmbSupplier.Text, fSupplier, Brushes.Black, 20, 50)
+                g.DrawString("Period: " & dtpFrom.Value.ToString("dd MMM yyyy") & " to " & dtpTo.Value.ToString("dd MMM yyyy"), fPeriod, Brushes.Gray, 20, 75)
 
                 ' Draw Grid
                 g.DrawImage(imgGrid, 0, headerHeight)
             End Using
+            imgGrid.Dispose()
 
             ' 3. Copy to Clipboard
             Clipboard.SetImage(finalImg)

@@ -64,6 +64,9 @@ Public Class SupplierLedgerTests
     <Fact>
     Public Sub J23_J24_GenerateWritesHtmlStatement_AndShareCopiesImage()
         Dim f = OpenShown()
+        For i = 1 To 40
+            Exec($"INSERT INTO supplier_ledger (supp_id, txn_date, description, debit, credit, balance, purchase_id) VALUES ({supp}, NOW(), 'Payment {i}', 1, 0, 250, 0)")
+        Next
         GetField(Of ComboBox)(f, "cmbSupplier").SelectedValue = supp
         GetField(Of Button)(f, "btnShow").PerformClick()
         Dim grid = GetField(Of DataGridView)(f, "gridLedger")
@@ -80,11 +83,19 @@ Public Class SupplierLedgerTests
         Assert.Contains("Current Balance: AED 250.00", html)
 
         Clipboard.Clear()
+        ' Scrolled to its end, more rows than fit on screen.
+        grid.CurrentCell = grid.Rows(grid.Rows.Count - 1).Cells(0)
         Using d As New Dialogs()
             GetField(Of Button)(f, "btnShare").PerformClick()
             Assert.Contains("copied to clipboard", d.Seen.Single())
         End Using
-        Assert.True(ClipboardImage().Width >= grid.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Sum(Function(c) c.Width))
+        Dim img = ClipboardImage()
+        Assert.True(img.Width >= grid.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Sum(Function(c) c.Width))
+        ' The first and the last row's text are in the image, below its 100-pixel title band.
+        Dim rowMiddle = Function(i As Integer) 100 + grid.ColumnHeadersHeight + grid.Rows.Cast(Of DataGridViewRow)().Take(i).Sum(Function(r) r.Height) + grid.Rows(i).Height \ 2
+        For Each i In {0, grid.Rows.Count - 1}
+            Assert.True(Enumerable.Range(0, 200).Any(Function(x) img.GetPixel(x, rowMiddle(i)).GetBrightness() < 0.3), "row " & i)
+        Next
         f.Close()
     End Sub
 

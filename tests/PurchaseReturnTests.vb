@@ -36,7 +36,6 @@ Public Class PurchaseReturnTests
         Assert.Contains("Not Found", FindInvoice(f, "NOPE").Single())
         Assert.Equal(0, grid.Rows.Count)
 
-        grid.Rows.Clear()
         Dim pick As Action(Of Form) = Sub(h)
                                           Dim hg = GetField(Of DataGridView)(h, "gridHistory")
                                           Dim idx = hg.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("supp_inv_no").Value) = "ML-1").Index

@@ -16,7 +16,7 @@ Public Class DailyReportTests
     End Function
 
     <Fact>
-    Public Sub J1_ListsBillsInRange_SearchTotalReturnsInRed_AndItemsOfSelectedBill()
+    Public Sub ListsBillsInRange_SearchTotalReturnsInRed_AndItemsOfSelectedBill()
         Seed()
         Dim f As New frmDailyReport()
         f.Show()
@@ -37,7 +37,7 @@ Public Class DailyReportTests
     End Sub
 
     <Fact>
-    Public Sub J2_ReprintPrintsTheSelectedBill_AReturnAsAReturn()
+    Public Sub ReprintPrintsTheSelectedBill_AReturnAsAReturn()
         Seed()
         Dim f As New frmDailyReport()
         f.Show()
@@ -68,7 +68,7 @@ Public Class DailyReportTests
     End Sub
 
     <Fact>
-    Public Sub J3_SelectionMode_DoubleClickHandsBackTheBill()
+    Public Sub SelectionMode_DoubleClickHandsBackTheBill()
         Seed()
         Dim f As New frmDailyReport With {.IsSelectionMode = True}
         f.Show()
@@ -83,7 +83,7 @@ Public Class DailyReportTests
     End Sub
 
     <Fact>
-    Public Sub J4_DeleteAsksForPosHistory_PagingDraggingAndClose()
+    Public Sub DeleteAsksForPosHistory_PagingDraggingAndClose()
         Dim p = Seed()
         For i = 1 To 40
             AddSale("INV-P" & i, 0, "CASH", Line(p, 1, 1D, "PCS"))

@@ -1,7 +1,7 @@
 Public Class ItemSalesReportTests
 
     <Fact>
-    Public Sub J5_J6_GroupsByProductAndRate_WithPaymentCards_AndPrintsTheSummary()
+    Public Sub GroupsByProductAndRate_WithPaymentCards_AndPrintsTheSummary()
         ResetDb()
         Dim a = AddProduct("Rice", "R1", "201", 50)
         Dim b = AddProduct("Oil", "O1", "202", 50)

@@ -16,7 +16,7 @@ Public Class PurchaseHistoryTests
     End Function
 
     <Fact>
-    Public Sub J7_ListsPurchases_SearchTotalAndReturnMark()
+    Public Sub ListsPurchases_SearchTotalAndReturnMark()
         Seed(0, 0)
         Dim f As New frmPurchaseHistory()
         f.Show()
@@ -34,7 +34,7 @@ Public Class PurchaseHistoryTests
     End Sub
 
     <Fact>
-    Public Sub J8_SelectionMode_DoubleClickHandsBackThePurchase()
+    Public Sub SelectionMode_DoubleClickHandsBackThePurchase()
         Dim pid = Seed(0, 0)
         Dim f As New frmPurchaseHistory With {.IsSelectionMode = True}
         f.Show()
@@ -48,7 +48,7 @@ Public Class PurchaseHistoryTests
     End Sub
 
     <Fact>
-    Public Sub J10_VoidCreditPurchase_ReversesStockBalanceAndLedger()
+    Public Sub VoidCreditPurchase_ReversesStockBalanceAndLedger()
         Dim prod, supp As Integer
         Dim pid = Seed(prod, supp)
         Assert.True(SignIn("1234"))
@@ -89,7 +89,7 @@ Public Class PurchaseHistoryTests
     End Function
 
     <Fact>
-    Public Sub J9_EditCreditPurchase_RewritesLinesStockHeaderAndSupplierLedger()
+    Public Sub EditCreditPurchase_RewritesLinesStockHeaderAndSupplierLedger()
         Dim prod, supp As Integer
         Dim pid = Seed(prod, supp)
         Dim edit As Action(Of Form) = Sub(h)
@@ -115,7 +115,7 @@ Public Class PurchaseHistoryTests
     End Sub
 
     <Fact>
-    Public Sub J9_EditQuickCashPurchase_LedgerRowsTakeTheNewTotal()
+    Public Sub EditQuickCashPurchase_LedgerRowsTakeTheNewTotal()
         Seed(0, 0)
         Dim edit As Action(Of Form) = Sub(h)
                                           Assert.IsType(Of frmQuickPurchase)(h)
@@ -130,7 +130,7 @@ Public Class PurchaseHistoryTests
     End Sub
 
     <Fact>
-    Public Sub J9_EditReturn_HistoryShowsTheNewAmount()
+    Public Sub EditReturn_HistoryShowsTheNewAmount()
         Seed(0, 0)
         Dim edit As Action(Of Form) = Sub(h)
                                           Assert.IsType(Of frmPurchaseReturn)(h)

@@ -18,7 +18,7 @@ Public Class PurchaseReturnTests
     End Sub
 
     <Fact>
-    Public Sub J11_FindByNumberOrPicker_WithRefusals()
+    Public Sub FindByNumberOrPicker_WithRefusals()
         Seed("CREDIT")
         Dim f As New frmPurchaseReturn()
         f.Show()
@@ -65,7 +65,7 @@ Public Class PurchaseReturnTests
     End Function
 
     <Fact>
-    Public Sub J14_ProcessCreditReturn_WritesDebitNoteStockBalanceLedgerAndLog()
+    Public Sub ProcessCreditReturn_WritesDebitNoteStockBalanceLedgerAndLog()
         Seed("CREDIT")
         CurrentUserID = 1
         Assert.Equal(10D, GetSafeDec(GetProductCache().Select("prod_id=" & prod)(0)("Stock")))
@@ -81,7 +81,7 @@ Public Class PurchaseReturnTests
     End Sub
 
     <Fact>
-    Public Sub J14_ProcessCashReturn_WritesPairedLedgerRowsAndKeepsBalance()
+    Public Sub ProcessCashReturn_WritesPairedLedgerRowsAndKeepsBalance()
         Seed("CASH")
         Dim ret = ProcessTwo()
         Assert.Equal(200D, Dec($"SELECT balance FROM suppliers WHERE supp_id={supp}"))
@@ -90,7 +90,7 @@ Public Class PurchaseReturnTests
     End Sub
 
     <Fact>
-    Public Sub J15_EditReturn_UpdateRewritesIt()
+    Public Sub EditReturn_UpdateRewritesIt()
         Seed("CREDIT")
         Dim ret = ProcessTwo()
         ' A credit return stored in other letter case is still reversed on the balance.
@@ -122,7 +122,7 @@ Public Class PurchaseReturnTests
     End Function
 
     <Fact>
-    Public Sub J12_NumberPadValueLandsInReturnQty_ClampedToReturnable()
+    Public Sub NumberPadValueLandsInReturnQty_ClampedToReturnable()
         Seed("CREDIT")
         Dim f As New frmPurchaseReturn()
         f.Show()
@@ -159,7 +159,7 @@ Public Class PurchaseReturnTests
     End Sub
 
     <Fact>
-    Public Sub J13_ScanBarcode_PickBill_LoadsWithProductTickedAndPadOpen()
+    Public Sub ScanBarcode_PickBill_LoadsWithProductTickedAndPadOpen()
         Seed("CREDIT")
         Dim f As New frmPurchaseReturn()
         f.Show()

@@ -18,7 +18,7 @@ Public Class SalesReturnTests
     End Sub
 
     <Fact>
-    Public Sub J16_FindByTypedNumberOrPicker_WithRefusals()
+    Public Sub FindByTypedNumberOrPicker_WithRefusals()
         Seed()
         Dim f As New frmSalesReturn()
         f.Show()
@@ -50,7 +50,7 @@ Public Class SalesReturnTests
     End Sub
 
     <Fact>
-    Public Sub J17_TickRowClickAndTypedQty_ClampedWithAlert()
+    Public Sub TickRowClickAndTypedQty_ClampedWithAlert()
         Seed()
         Dim f As New frmSalesReturn()
         f.Show()
@@ -78,7 +78,7 @@ Public Class SalesReturnTests
     End Sub
 
     <Fact>
-    Public Sub J19_ProcessCreditReturn_CreditNoteStockTimesPackBalanceLedgerLogAndReceipt()
+    Public Sub ProcessCreditReturn_CreditNoteStockTimesPackBalanceLedgerLogAndReceipt()
         Seed()
         Exec($"INSERT INTO product_packaging (prod_id, pack_name, qty_multiplier) VALUES ({bread}, 'BOX', 12)")
         Dim inv = AddSale("INV-B", cust, "CREDIT", Line(bread, 2, 30D, "BOX"))
@@ -132,7 +132,7 @@ Public Class SalesReturnTests
     End Sub
 
     <Fact>
-    Public Sub J18_ScanThroughProductList_PickBill_LoadsWithProductTicked()
+    Public Sub ScanThroughProductList_PickBill_LoadsWithProductTicked()
         Seed()
         Dim f As New frmSalesReturn()
         f.Show()
@@ -157,7 +157,7 @@ Public Class SalesReturnTests
     End Sub
 
     <Fact>
-    Public Sub J20_ProcessAndShare_SavesPng_OpensWaitFormWithPhone_AndRefreshesProductCache()
+    Public Sub ProcessAndShare_SavesPng_OpensWaitFormWithPhone_AndRefreshesProductCache()
         Seed()
         Dim shopper = CInt(Exec("INSERT INTO customers (name, phone) VALUES ('Sara', '50 765 4321')"))
         AddSale("INV-S", shopper, "CASH", Line(milk, 2, 5D, "PCS"))

@@ -22,7 +22,7 @@ Public Class SupplierLedgerTests
     End Function
 
     <Fact>
-    Public Sub J21_SupplierList_AndSearchAddPick()
+    Public Sub SupplierList_AndSearchAddPick()
         Dim f = OpenShown()
         Dim cmb = GetField(Of ComboBox)(f, "cmbSupplier")
         Assert.Equal({"Alpha Foods", "Zeta Trading"}, cmb.Items.Cast(Of DataRowView).Select(Function(r) CStr(r("company_name"))).ToArray())
@@ -45,7 +45,7 @@ Public Class SupplierLedgerTests
     End Sub
 
     <Fact>
-    Public Sub J22_ShowGroupsPerPurchase_WithBalanceAndPeriodTotals()
+    Public Sub ShowGroupsPerPurchase_WithBalanceAndPeriodTotals()
         Dim f = OpenShown()
         GetField(Of ComboBox)(f, "cmbSupplier").SelectedValue = supp
         GetField(Of Button)(f, "btnShow").PerformClick()
@@ -62,7 +62,7 @@ Public Class SupplierLedgerTests
     End Sub
 
     <Fact>
-    Public Sub J23_J24_GenerateWritesHtmlStatement_AndShareCopiesImage()
+    Public Sub GenerateWritesHtmlStatement_AndShareCopiesImage()
         Dim f = OpenShown()
         For i = 1 To 40
             Exec($"INSERT INTO supplier_ledger (supp_id, txn_date, description, debit, credit, balance, purchase_id) VALUES ({supp}, NOW(), 'Payment {i}', 1, 0, 250, 0)")

@@ -126,9 +126,9 @@ Public Class frmDailyReport
         If IsSelectionMode Then
             ' SelectForEdit takes no parameters. Visual Basic's relaxed delegate conversion still
             ' lets AddressOf attach it to Click.
-            btnAction.Text = "EDIT BILL" '✅ Change text
+            btnAction.Text = "EDIT BILL" ' Change text
             btnAction.BackColor = Color.Orange
-            AddHandler btnAction.Click, AddressOf SelectForEdit '✅ Link to EDIT function
+            AddHandler btnAction.Click, AddressOf SelectForEdit ' Link to EDIT function
         Else
             btnAction.Text = "DELETE BILL"
             btnAction.BackColor = Color.IndianRed
@@ -174,7 +174,7 @@ Public Class frmDailyReport
         splitContainer.BringToFront()
 
         ' --- TOP GRID (INVOICES) ---
-        Dim pnlScrollReportL As New Panel() With {.Dock = DockStyle.Right, .Width = 50, .BackColor = Color.WhiteSmoke}
+        Dim pnlScrollReport As New Panel() With {.Dock = DockStyle.Right, .Width = 50, .BackColor = Color.WhiteSmoke}
 
         ' Up Button for Report
         Dim btnUp As New Button() With {.Text = "▲", .Dock = DockStyle.Top, .Height = 50, .Font = New Font("Segoe UI", 14, FontStyle.Bold), .BackColor = Color.FromArgb(40, 44, 52), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
@@ -183,8 +183,8 @@ Public Class frmDailyReport
         Dim btnDown As New Button() With {.Text = "▼", .Dock = DockStyle.Bottom, .Height = 50, .Font = New Font("Segoe UI", 14, FontStyle.Bold), .BackColor = Color.FromArgb(40, 44, 52), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
         btnDown.FlatAppearance.BorderSize = 0
 
-        pnlScrollReportL.Controls.Add(btnUp)
-        pnlScrollReportL.Controls.Add(btnDown)
+        pnlScrollReport.Controls.Add(btnUp)
+        pnlScrollReport.Controls.Add(btnDown)
 
         ' The grid is read-only with full-row selection. Reprint, edit and delete all act on
         ' SelectedRows(0), so this grid decides which invoice they use.
@@ -193,10 +193,10 @@ Public Class frmDailyReport
         splitContainer.Panel1.Controls.Add(gridReport)
         ' The grid is added before the scroll panel, so the panel docks right first and the grid
         ' fills the remaining width. The same order is used for the items grid.
-        splitContainer.Panel1.Controls.Add(pnlScrollReportL)
+        splitContainer.Panel1.Controls.Add(pnlScrollReport)
 
         ' --- BOTTOM GRID (ITEMS) ---
-        Dim pnlScrollItemsL As New Panel() With {.Dock = DockStyle.Right, .Width = 50, .BackColor = Color.White}
+        Dim pnlScrollItems As New Panel() With {.Dock = DockStyle.Right, .Width = 50, .BackColor = Color.White}
 
         ' Create Up Button
         Dim btnUpI As New Button() With {.Text = "▲", .Dock = DockStyle.Top, .Height = 50, .Font = New Font("Segoe UI", 14, FontStyle.Bold), .BackColor = Color.FromArgb(40, 44, 52), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
@@ -205,8 +205,8 @@ Public Class frmDailyReport
         Dim btnDownI As New Button() With {.Text = "▼", .Dock = DockStyle.Bottom, .Height = 50, .Font = New Font("Segoe UI", 14, FontStyle.Bold), .BackColor = Color.FromArgb(40, 44, 52), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
         btnDownI.FlatAppearance.BorderSize = 0
         ' Add buttons to the new scrollbar panel
-        pnlScrollItemsL.Controls.Add(btnUpI)
-        pnlScrollItemsL.Controls.Add(btnDownI)
+        pnlScrollItems.Controls.Add(btnUpI)
+        pnlScrollItems.Controls.Add(btnDownI)
 
         gridItems = New DataGridView() With {
             .Dock = DockStyle.Fill,
@@ -225,7 +225,7 @@ Public Class frmDailyReport
         gridItems.AlternatingRowsDefaultCellStyle.BackColor = Color.FromArgb(240, 245, 250)
 
         splitContainer.Panel2.Controls.Add(gridItems)
-        splitContainer.Panel2.Controls.Add(pnlScrollItemsL)
+        splitContainer.Panel2.Controls.Add(pnlScrollItems)
 
         ' The arrow buttons page each grid by roughly a screenful through ScrollGrid, with -1
         ' meaning up and 1 meaning down.
@@ -470,7 +470,6 @@ Public Class frmDailyReport
 
     Public Sub DeleteSale()
         If gridReport.SelectedRows.Count = 0 Then Exit Sub
-        Dim invID As Integer = CInt(gridReport.SelectedRows(0).Cells("invoice_id").Value)
         ' Direct user to POS for complex edits
         Confirm("Use POS 'History' to Void/Edit safely?", "")
     End Sub

@@ -106,7 +106,7 @@ Public Class frmPurchaseHistory
         AddHandler btnEdit.Click, AddressOf EditPurchase
         pnlHead.Controls.Add(btnEdit)
 
-        btnRefresh = New Button With {.Text = "🔄 REFRESH", .Location = New Point(670, 15), .Size = New Size(100, 42), .Font = New Font("Segoe UI", 11, FontStyle.Bold), .BackColor = Color.FromArgb(0, 120, 215), .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
+        btnRefresh = New Button With {.Text = "🔄 REFRESH", .Location = New Point(670, 15), .Size = New Size(100, 42), .Font = New Font("Segoe UI", 11, FontStyle.Bold), .BackColor = BlueColor, .ForeColor = Color.White, .FlatStyle = FlatStyle.Flat, .Cursor = Cursors.Hand}
         AddHandler btnRefresh.Click, AddressOf LoadData
         pnlHead.Controls.Add(btnRefresh)
 

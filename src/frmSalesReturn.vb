@@ -439,7 +439,7 @@ Public Class frmSalesReturn
                 Dim retID As Integer = CInt(cmd.LastInsertedId)
 
                 ' Now normalize invoice number to RET-<invoice_id> for consistent display
-                Dim retInvNo = "RET-" & CStr(retID)
+                Dim retInvNo = "RET-" & retID
                 ' Runs inside the same transaction, so the temporary number is never committed on
                 ' its own.
                 Dim cmdRen As New MySql.Data.MySqlClient.MySqlCommand("UPDATE sales_header SET invoice_no = @real WHERE invoice_id = @id", dbConn, sqlTrans)
